@@ -1,0 +1,11 @@
+using System.Windows;
+
+namespace Actualizar
+{
+    /// <summary>
+    /// Lógica de interacción para App.xaml
+    /// </summary>
+    public partial class App : Application
+    {
+    }
+}
