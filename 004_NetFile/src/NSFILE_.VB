@@ -657,21 +657,22 @@ Verif:
         'Obtener datos de cada campo
         'Para cada campo guardo el número de clave, la condición de filtraje,
         'el valor y la posición dentro de la clave (el número de índice
-        ReDim GetFilterData(UBound(Params) + 1)
+        Dim Data(UBound(Params) + 1) As FilterData
         Dim tempvar, tempkey2, tempcond As Integer
         Dim tempvalue As String = ""
         For tempvar = 0 To UBound(Params)
             FilterGetCondition(Params(tempvar), tempkey2, tempcond, tempvalue)
-            GetFilterData(tempvar + 1).Condition = tempcond
-            GetFilterData(tempvar + 1).Keyfield = tempkey2
-            GetFilterData(tempvar + 1).KeyValue = tempvalue
+            Data(tempvar + 1).Condition = tempcond
+            Data(tempvar + 1).Keyfield = tempkey2
+            Data(tempvar + 1).KeyValue = tempvalue
             'Obtener número de clave
             If M_IsIndex(tempkey2) Then
                 If tempkey2 = C1(m_IsPrimaryIndex(MainKeyField), tempvar + 2) Then
-                    GetFilterData(tempvar + 1).IndexPos = -1
+                    Data(tempvar + 1).IndexPos = -1
                 End If
             End If
         Next
+        Return Data
     End Function
 
     Private Function HayNumeric(ByVal FD() As FilterData) As Boolean

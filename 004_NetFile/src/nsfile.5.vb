@@ -14,7 +14,7 @@ Imports GetSetting = Microsoft.VisualBasic.Interaction
 Imports VB6 = Microsoft.VisualBasic.Compatibility
 Partial Public Class NSFile
 	
-	Const FOF_NOCONFIRMATION As Integer = 16
+	Private funct As Integer
 	
 	
     '----------------------------------------------------------------------------------------------------------------
