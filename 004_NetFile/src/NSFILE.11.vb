@@ -422,7 +422,7 @@ errand:
     Public Sub MovePrevious()
         If m_FilterOn Then
             ' Erro 13 marks the start of the filtered list.
-            If FilterCount > 0 Then
+            If FilterCount > 1 Then
                 FilterCount = FilterCount - 1
                 NREG = Nregs(FilterCount)
             Else
@@ -501,7 +501,9 @@ errand:
                         If FieldNo < 1 Then Return Nothing
                         Select Case D(FieldNo)
                             Case 1
-                                Fields = CStr(GetInteger(NREG, FieldNo))
+                                Fields = CStr(GetShort(NREG, FieldNo))
+                            Case 4
+                                Fields = CStr(GetLong(NREG, FieldNo))
                             Case 2, 6
                                 Fields = CStr(GetSingle(NREG, FieldNo))
                             Case 3, 7, 80 To 85

@@ -353,7 +353,7 @@ Partial Public Class NSFile
                                 ' For numeric types Where is converted with CDbl on every record,
                                 ' so a non-numeric value raises a cast exception. Type 62 never
                                 ' adds a record.
-                                If GetInteger(REG, e) <> CDbl(Where) Then [SINGLE] = True
+                                If GetShort(REG, e) <> CDbl(Where) Then [SINGLE] = True
                             Case 2, 6 ' Single, Currency
                                 If GetSingle(REG, e) <> CDbl(Where) Then [SINGLE] = True
                             Case 3, 7, 80 To 89 ' Double, decimal, serial BigInt
@@ -447,7 +447,7 @@ Partial Public Class NSFile
                         [SINGLE] = False
                         Select Case D(e)
                             Case 1 ' integer
-                                If GetInteger(REG, e) >= CDbl(Where) Then [SINGLE] = True
+                                If GetShort(REG, e) >= CDbl(Where) Then [SINGLE] = True
                             Case 2, 6 ' Single, Currency  ' What if BigInteger, decimal
                                 If GetSingle(REG, e) >= CDbl(Where) Then [SINGLE] = True
                             Case 3, 7, 80 To 89 ' Double, decimal, serial BigInt ' Decimals may have variable length
@@ -474,7 +474,7 @@ Partial Public Class NSFile
                         [SINGLE] = False
                         Select Case D(e)
                             Case 1 ' integer
-                                If GetInteger(REG, e) <= CDbl(Where) Then [SINGLE] = True
+                                If GetShort(REG, e) <= CDbl(Where) Then [SINGLE] = True
                             Case 2, 6 ' Single, Currency
                                 If GetSingle(REG, e) <= CDbl(Where) Then [SINGLE] = True
                             Case 3, 7, 80 To 89 ' Double, decimal, serial BigInt
@@ -501,7 +501,7 @@ Partial Public Class NSFile
                         [SINGLE] = False
                         Select Case D(e)
                             Case 1 ' integer
-                                If GetInteger(REG, e) > CDbl(Where) Then [SINGLE] = True
+                                If GetShort(REG, e) > CDbl(Where) Then [SINGLE] = True
                             Case 2, 6 ' Single, Currency
                                 If GetSingle(REG, e) > CDbl(Where) Then [SINGLE] = True
                             Case 3, 7, 80 To 89 ' Double, decimal, serial BigInt
@@ -524,7 +524,7 @@ Partial Public Class NSFile
                         [SINGLE] = False
                         Select Case D(e)
                             Case 1 ' integer
-                                If GetInteger(REG, e) < CDbl(Where) Then [SINGLE] = True
+                                If GetShort(REG, e) < CDbl(Where) Then [SINGLE] = True
                             Case 2, 6 ' Single, Currency
                                 If GetSingle(REG, e) < CDbl(Where) Then [SINGLE] = True
                             Case 3, 7, 80 To 89 ' Double, decimal, serial BigInt
@@ -589,7 +589,7 @@ Partial Public Class NSFile
                         [SINGLE] = False
                         Select Case D(e)
                             Case 1 ' integer
-                                If GetInteger(REG, e) <> CDbl(Where) Then [SINGLE] = True
+                                If GetShort(REG, e) <> CDbl(Where) Then [SINGLE] = True
                             Case 2, 6 ' Single, Currency
                                 If GetSingle(REG, e) <> CDbl(Where) Then [SINGLE] = True
                             Case 3, 7, 80 To 89 ' Double, decimal, serial BigInt

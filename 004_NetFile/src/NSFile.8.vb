@@ -93,7 +93,7 @@ Partial Public Class NSFile
         ' An empty descriptor file is treated as a missing table.
         If LOF(DescFile) = 0 Then
             FileClose(DescFile)
-            Err.Raise(50100, "Error fatal: La tabla " & FiName & " no existe")
+            Err.Raise(50100, , "Error fatal: La tabla " & FiName & " no existe")
         Else
             ' DescFile is still open here, so FreeFile gives a different number.
             If FI = 0 Then FI = FreeFile()
@@ -208,7 +208,7 @@ Partial Public Class NSFile
                         If FileLen(FiName & Comun & ExtensionClaves) = 0 Then
                             MustRebuild = True
                         Else
-                            Err.Raise(50102, "Error indexados " & Erro & "  " & text)
+                            Err.Raise(50102, , "Error indexados " & Erro & "  " & text)
                         End If
                     Catch ex As Exception
                         MustRebuild = True
@@ -230,11 +230,11 @@ Partial Public Class NSFile
                 If Erro = 23 Then
                     For Ch = 1 To Len(text)
                         If Asc(Mid(text, Ch, 1)) > 92 Then
-                            Err.Raise(50103, Direc & FiName & Comun & ExtensionClaves)
+                            Err.Raise(50103, , Direc & FiName & Comun & ExtensionClaves)
                             Exit Sub
                         End If
                     Next
-                    Err.Raise(50104, Err.Description)
+                    Err.Raise(50104, , Err.Description)
                 ElseIf Erro <> 0 Then
                     Err.Raise(50228, , "Error indexados: " & Str(Erro) & text)
                 Else

@@ -166,7 +166,9 @@ Partial Public Class NSFile
             FL = Nregs(i)
             Select Case D(FieldNo)
                 Case 1  'Integer   1
-                    ST += GetInteger(FL, FieldNo)
+                    ST += GetShort(FL, FieldNo)
+                Case 4
+                    ST += GetLong(FL, FieldNo)
                 Case 2, 6    'Single Real
                     ST += GetSingle(FL, FieldNo)
                 ' Codes 3, 7 and 80 to 85 are read as 8-byte doubles, the same grouping used by
@@ -174,8 +176,8 @@ Partial Public Class NSFile
                 Case 3, 7, 80 To 85  'Double
                     ST += GetDouble(FL, FieldNo)
                 Case Else
-                    ' Other types, including type 4, are summed from their text through Val. Text
-                    ' that does not start with a number adds 0.
+                    ' Other types are summed from their text through Val. Text that does not start
+                    ' with a number adds 0.
                     ST += Val(GetField(FL, FieldNo, False))
             End Select
         Next
