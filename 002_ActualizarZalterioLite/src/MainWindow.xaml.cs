@@ -8,7 +8,7 @@ using System.Windows.Media.Imaging;
 using PdfSharp.Drawing;
 using PdfSharp.Pdf;
 using PdfSharp.Pdf.IO;
-using NSNFileControL;
+using NetFile;
 using JalviRen;
 using System.Threading.Tasks;
 using System.Runtime.InteropServices;
@@ -337,18 +337,18 @@ namespace ActualizarZalterioLite
 
             CtlUti.LocalizaEMpresa(ref error, ref Direc, ref emprg, ref Comun, ref Login);
             JalviRen.GB.Direc = Direc;
-            NSNFileControL.NSFile RxI = new NSNFileControL.NSFile();
-            NSNFileControL.NSFile RxF = new NSNFileControL.NSFile();
+            NetFile.NSFile RxI = new NetFile.NSFile();
+            NetFile.NSFile RxF = new NetFile.NSFile();
 
             // These file names use GB.Comun, which LeerCommand sets from the second argument, not
             // the Comun read just above.
             string filexmlI = JalviRen.GB.Direc + @"\repa2" + JalviRen.GB.Comun + ".nsd";
             string dirxmlI = JalviRen.GB.Direc;
-            RxI.OpenFile(ref filexmlI, ref dirxmlI);
+            RxI.OpenFile(filexmlI, dirxmlI);
 
             string filexmlF = JalviRen.GB.Direc + @"\repaf" + JalviRen.GB.Comun + ".nsd";
             string dirxmlF = JalviRen.GB.Direc;
-            RxF.OpenFile(ref filexmlF, ref dirxmlF);
+            RxF.OpenFile(filexmlF, dirxmlF);
 
 
             //leemos la firma del documento/cliente

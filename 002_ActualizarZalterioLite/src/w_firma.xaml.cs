@@ -6,7 +6,7 @@ using System.Windows.Input;
 using System.Windows.Media.Imaging;
 
 using NSGUTIL;
-using NSNFileControL;
+using NetFile;
 
 using ActualizarZalterioLite.Globales;
 
@@ -32,8 +32,8 @@ namespace ActualizarZalterioLite
             short empresa = 0;
             // Obtener path de la empresa actual
             util.LocalizaEMpresa(ref empresa, ref path, ref sucursal, ref npath, ref empr);
-            var objdoc = new NSNFileControL.NSFile();
-            var objdocD = new NSNFileControL.NSFile();
+            var objdoc = new NetFile.NSFile();
+            var objdocD = new NetFile.NSFile();
             objdocD.OpenFile(path + "\\repa2" + npath + ".nsd", path);
             // The filter key is the fixed prefix followed by the document type and number, joined
             // with no separator.
@@ -42,11 +42,11 @@ namespace ActualizarZalterioLite
             // for this document.
             if (objdocD.RecordCount > 0)
             {
-                LblName.Content = objdocD.Fields["nombre recibi"];
-                LblDni.Content = "DNI: " + objdocD.Fields["dni recibi"];
-                LblFecha.Content ="Fecha y Hora: " + objdocD.Fields["fecha recibi"] +"  "+ objdocD.Fields["hora recibi"];
-                Lblobs.Content = objdocD.Fields["obs recibi"];
-                bitmapdata = objdocD.Fields["firma"];
+                LblName.Content = objdocD.get_Fields("nombre recibi");
+                LblDni.Content = "DNI: " + objdocD.get_Fields("dni recibi");
+                LblFecha.Content ="Fecha y Hora: " + objdocD.get_Fields("fecha recibi") +"  "+ objdocD.get_Fields("hora recibi");
+                Lblobs.Content = objdocD.get_Fields("obs recibi");
+                bitmapdata = objdocD.get_Fields("firma");
             }
             else
             {
@@ -55,11 +55,11 @@ namespace ActualizarZalterioLite
                 objdoc.MoveFirst();
                 if (objdoc.RecordCount > 0)
                 {
-                    LblName.Content = objdoc.Fields["nombre recibi"];
-                    LblDni.Content = "DNI: " + objdoc.Fields["dni recibi"];
-                    LblFecha.Content = "Fecha y Hora: " + objdoc.Fields["fecha recibi"] + "  " + objdoc.Fields["hora recibi"];
-                    Lblobs.Content = objdoc.Fields["obs recibi"];
-                    bitmapdata = objdoc.Fields["firma"];
+                    LblName.Content = objdoc.get_Fields("nombre recibi");
+                    LblDni.Content = "DNI: " + objdoc.get_Fields("dni recibi");
+                    LblFecha.Content = "Fecha y Hora: " + objdoc.get_Fields("fecha recibi") + "  " + objdoc.get_Fields("hora recibi");
+                    Lblobs.Content = objdoc.get_Fields("obs recibi");
+                    bitmapdata = objdoc.get_Fields("firma");
                 }
                 objdoc.CloseDB();
             }
