@@ -243,13 +243,13 @@ errand:
                             NREG = tempNreg
                             Select Case D(i)
                                 Case 1 'Integer
-                                    PutInteger(NREG, i, CShort(M_Fields(i)))
+                                    PutShort(NREG, i, CShort(M_Fields(i)))
                                 Case 2, 6 ' SINGLE Float Float IEEE
                                     PutSingle(NREG, i, M_Fields(i))
                                 Case 3, 7, 80 To 85 ' Double 7 es un formato de 3 flotantes IEEE de 8 bytes truncado a 4
                                     PutDouble(NREG, i, M_Fields(i))
                                 Case 4
-                                    PutLong(NREG, i, CInt(M_Fields(i)))
+                                    PutInteger(NREG, i, CInt(M_Fields(i)))
                                 Case 5 ' fecha en formato yymmdd
                                     PutField(NREG, i, CorFecha(M_Fields(i)))
                                 Case 62
