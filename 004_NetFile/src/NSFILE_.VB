@@ -281,6 +281,8 @@ NextItem:
                 End If
                 c(tempvar) = Left(Kripto(M_Fields(tempvar)) & Space(CC(tempvar)), CC(tempvar))
                 FilePut(FI, c(tempvar), , False)
+            Case 65
+                PutDateTime(NNreg, tempvar, M_Fields(tempvar))
             Case Else
                 c(tempvar) = Left(M_Fields(tempvar) & _
                     Space(CC(tempvar)), CC(tempvar))
