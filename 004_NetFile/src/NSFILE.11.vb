@@ -256,9 +256,9 @@ errand:
                                     UpdateMemo(NREG, i, M_Fields(i))
                                 Case 21
                                     ' The encrypted form takes two chars per trimmed input char
-                                    ' and must fit the field width. Example: width 20 allows 10
-                                    ' chars.
-                                    If Len(Trim(M_Fields(i))) * 2 > E(i) Then
+                                    ' plus a key char, and must fit the field width. Example:
+                                    ' width 20 allows 9 chars.
+                                    If Len(Trim(M_Fields(i))) * 2 + 1 > E(i) Then
                                         Err.Raise(55555, , "Password demasiado grande")
                                     End If
                                     PutField(NREG, i, Kripto(M_Fields(i)))

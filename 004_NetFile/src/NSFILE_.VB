@@ -276,7 +276,7 @@ NextItem:
             Case 62
                 PutMemo(NNreg, tempvar, M_Fields(tempvar))
             Case 21
-                If Len(Trim(M_Fields(tempvar))) * 2 > E(tempvar) Then
+                If Len(Trim(M_Fields(tempvar))) * 2 + 1 > E(tempvar) Then
                     Err.Raise(55555, , "Password demasiado grande")
                 End If
                 c(tempvar) = Left(Kripto(M_Fields(tempvar)) & Space(CC(tempvar)), CC(tempvar))
@@ -509,6 +509,7 @@ ContinueTesting:
                 NumRnd = TmpRnd(tempvar)
                 numvar = ascii + NumRnd + tempvar
                 If numvar < 124 Then Exit Do
+                TmpRnd(tempvar) = GetRnd(1)(1)
             Loop
             If numvar > 62 Then numvar = numvar - 62
             TableRnd(tempvar, 1) = NumRnd
