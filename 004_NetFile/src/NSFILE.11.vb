@@ -243,22 +243,22 @@ errand:
                             NREG = tempNreg
                             Select Case D(i)
                                 Case 1 'Integer
-                                    PutInteger(NREG, i, CShort(M_Fields(i)))
+                                    PutShort(NREG, i, CShort(M_Fields(i)))
                                 Case 2, 6 ' SINGLE Float Float IEEE
                                     PutSingle(NREG, i, M_Fields(i))
                                 Case 3, 7, 80 To 85 ' Double 7 es un formato de 3 flotantes IEEE de 8 bytes truncado a 4
                                     PutDouble(NREG, i, M_Fields(i))
                                 Case 4
-                                    PutLong(NREG, i, CInt(M_Fields(i)))
+                                    PutInteger(NREG, i, CInt(M_Fields(i)))
                                 Case 5 ' fecha en formato yymmdd
                                     PutField(NREG, i, CorFecha(M_Fields(i)))
                                 Case 62
                                     UpdateMemo(NREG, i, M_Fields(i))
                                 Case 21
                                     ' The encrypted form takes two chars per trimmed input char
-                                    ' and must fit the field width. Example: width 20 allows 10
-                                    ' chars.
-                                    If Len(Trim(M_Fields(i))) * 2 > E(i) Then
+                                    ' plus a key char, and must fit the field width. Example:
+                                    ' width 20 allows 9 chars.
+                                    If Len(Trim(M_Fields(i))) * 2 + 1 > E(i) Then
                                         Err.Raise(55555, , "Password demasiado grande")
                                     End If
                                     PutField(NREG, i, Kripto(M_Fields(i)))
