@@ -55,7 +55,7 @@ Partial Public Class NSFile
 
         ' A name that is empty or starts with Chr(0) is treated as no open database, and the
         ' rebuild is refused with error 50230.
-        If File_Name = "" Or Asc(File_Name) = 0 Then
+        If File_Name = "" OrElse Asc(File_Name) = 0 Then
 
             Err.Raise(50230, , "Base de datos no abierto")
             Exit Function
@@ -309,7 +309,7 @@ Partial Public Class NSFile
                     VariosIdx.Swap(MemoFile, FiMem)
                 Else
                     ' Records without memo text get a zero pointer instead of an entry.
-                    PutLong(i, PosMemo, 0)
+                    PutInteger(i, PosMemo, 0)
                 End If
             Next
 
@@ -558,7 +558,7 @@ erro_creando:
         Dim Bloque As String = ""
         Dim MemoFile As Integer = 0
 
-        If File_Name = "" Or Asc(File_Name) = 0 Then
+        If File_Name = "" OrElse Asc(File_Name) = 0 Then
             Err.Raise(50230, , "Base de datos no abierto")
             Exit Function
         End If
@@ -732,6 +732,8 @@ erro_creando:
         End If
 
         file(FI, File_Name, 1, "", OpenAccess.Default)
+        ' The key file was rebuilt (Erro 22), so the table is opened a second time, as OpenFile does.
+        If Erro = 22 Then FileClose(FI) : text = "K" : Fabsp() : file(FI, File_Name, 1, "", OpenAccess.Default)
 
         If FiMem > 0 Then
             'RECREAR EL ARCHIVO ZZZ
@@ -752,7 +754,7 @@ erro_creando:
                     PutMemo(I2, PosMemo, Bloque)
                     VariosIdx.Swap(MemoFile, FiMem)
                 Else
-                    PutLong(I2, PosMemo, 0)
+                    PutInteger(I2, PosMemo, 0)
                 End If
             Next
 
@@ -785,10 +787,12 @@ ErrorDeRebuild:
     Public Function ReIndex() As Boolean
         text = "K"
         Call Fabsp()
-        ' Only the key file is removed before reopening. No return value is ever set, so this
-        ' always returns False.
+        ' Only the key file is removed before reopening. The rebuilt key file (Erro 22) needs the
+        ' table opened a second time, as OpenFile does; failures raise, so reaching the end is True.
         If Len(Dir(Direc & File_Name & Comun & ".nsc", FileAttribute.Normal)) Then Kill(Direc & File_Name & Comun & ".nsc")
         file(FI, File_Name, 1, "", OpenAccess.Default)
+        If Erro = 22 Then FileClose(FI) : text = "K" : Fabsp() : file(FI, File_Name, 1, "", OpenAccess.Default)
+        Return True
     End Function
 
 End Class

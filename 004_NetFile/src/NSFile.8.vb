@@ -77,7 +77,7 @@ Partial Public Class NSFile
 #Region "Properties Estaticas"
 #End Region
 #Region "Funciones"
-    Private Sub file(ByVal FI As Integer, ByVal FiName As String, ByVal IND As Integer, Optional ByVal FileToOpen As String = "", Optional ByVal Access As OpenAccess = OpenAccess.Default)
+    Private Sub file(ByRef FI As Integer, ByVal FiName As String, ByVal IND As Integer, Optional ByVal FileToOpen As String = "", Optional ByVal Access As OpenAccess = OpenAccess.Default)
         Dim MustRebuild, HasMemo As Boolean
         If m_TableDir = "" Then m_TableDir = VariosIdx.TableDir()
         ' Paths are built by concatenation, so the directory must end in a backslash.
@@ -193,8 +193,10 @@ Partial Public Class NSFile
                 FileOpen(FI, FileToOpen, OpenMode.Binary, Access, OpenShare.Shared)
             Else
                 FileOpen(FI, Direc & FiName & Comun & ExtensionDatos, OpenMode.Binary, Access, OpenShare.Shared)
-                ' The memo file is opened only when a type 62 field was found.
+                ' The memo file is opened only when a type 62 field was found, after closing the one
+                ' a previous call opened.
                 If HasMemo Then
+                    If FiMem > 0 Then FileClose(FiMem)
                     FiMem = FreeFile()
                     FileOpen(FiMem, Direc & FiName & Comun & ".nsw", OpenMode.Binary, Access, OpenShare.Shared)
                 End If
