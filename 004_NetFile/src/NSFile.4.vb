@@ -305,6 +305,7 @@ Partial Public Class NSFile
 
                     'Number of deleted registers
                     mh.nreg_counter = mh.nreg_counter + 1
+                    PutKeyDataMH(Key_File, 1, mh)
                 Else
 
                     'Aquí inserto las llaves si el registro no está anulado

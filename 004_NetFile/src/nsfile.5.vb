@@ -82,9 +82,11 @@ Partial Public Class NSFile
                 FINE = VAL(Mid(TextXX, initial_column2))
                 restr = TextXX
                 TextXX = name
-                ' funct is set to 65 before cladepur2 runs, and it stays 65 afterwards.
-                funct = 65
+                ' funct is 63 while cladepur2 runs, so the numbers it saves for voided records are
+                ' not handed to the live records after them; afterwards AddNew reuses them again.
+                funct = 63
                 Call cladepur2(FINE, name)
+                funct = 0
                 Call open_index(name & name1, OpenAccess.Default)
                 TextXX = restr
             Case 68   '---- Delete    \idx no\ndx\idx tag\val idx
