@@ -4,9 +4,9 @@ Imports Xunit
 Public Class ReadTests
     Private ReadOnly Dir As String = NewFolder()
 
-    ' A table with each numeric type, a date, text and a memo; key 1 = documento, key 2 = nombre.
+    ' A table with each numeric type, a date, text and a memo; key 1 = nombre, key 2 = fecha.
     Private Function Receipts() As NSFile
-        Define(Dir, "CAJAS", "Caja diaria", {"documento:4:4", "unidades:1:2", "precio:2:4", "importe:3:8", "fecha:5:6", "nombre:10:12", "notas:62:4"}, {"1:1:1:4", "2:6:1:12"})
+        Define(Dir, "CAJAS", "Caja diaria", {"documento:4:4", "unidades:1:2", "precio:2:4", "importe:3:8", "fecha:5:6", "nombre:10:12", "notas:62:4"}, {"1:6:1:12", "2:5:1:6"})
         Dim T As New NSFile()
         T.OpenFile(Dir & "cajas01.nsd", Dir)
         For Each Row As String In {"30|3|1,5|4,5|01/02/2024|Carmen|nota C", "10|-2|2,25|-4,5|31/12/1999|Ana|nota A", "20|7|0,5|3,5|15/06/2023|Bruno|"}
