@@ -28,7 +28,7 @@ Partial Public Class NSFile
                 keys = keys & KeyValues(i)
             End If
         Next
-        SeekKey(keys, SeekOption)
+        Return SeekKey(keys, SeekOption)
 
     End Function
 

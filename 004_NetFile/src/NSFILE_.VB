@@ -399,6 +399,9 @@ L1:
                     m_FilterOn = True
                 End If
             End If
+            ' The first StartPos matches are skipped and at most MaxRecords of the rest are kept.
+            StartPos = Math.Min(StartPos, DobleVar2.Count)
+            DobleVar2 = DobleVar2.GetRange(StartPos, Math.Min(MaxRecords, DobleVar2.Count - StartPos))
             Dim intvar As Long
             Dim t1 As VariantType
             intvar = 0

@@ -36,14 +36,14 @@ Partial Public Class NSFile
         Dim HasJoker As Boolean = False
 
         ' A parameter starting with a backslash is backup mode. Character 2 becomes the index in
-        ' slot 0 of m_IsPrimaryIndex, the value starts at character 4, and the test is an indexed
-        ' equality on field 0.
+        ' slot 0 of m_IsPrimaryIndex, the value starts at character 4, and the test is the
+        ' compound key walk, which splits the value over the key's parts.
         If Left(Parametros, 1) <> "\" Then
             FilterGetCondition(Parametros, e, F, Where)
         Else
             ' Backup Mode (not completelly coded)
             '********* BACKUP MODE ******************
-            F = 1
+            F = 8
             e = 0
             Where = Space(Len(Mid(Parametros, 4)))
             Where = Mid(Parametros, 4)
@@ -494,8 +494,8 @@ Partial Public Class NSFile
                     Next REG
                 Case 3
                     ' Equality without an index goes through DoSearch, with the value first
-                    ' converted to the field type.
-                    NNregs = DoSearch(e, CorrectType(e, Where), NNregs, False)
+                    ' converted to the field type. Only a value left as text is compared as text.
+                    NNregs = DoSearch(e, CorrectType(e, Where), NNregs, CorrectType(e, Where) = Where)
                 Case 4 ' >
                     For REG = 1 To LOF(FI) / REGLEN
                         [SINGLE] = False
@@ -624,26 +624,27 @@ Partial Public Class NSFile
                     Seek(FI, 1)
                     FilePos = 1
                     Do While FilePos < LOF(FI)
+                        FileGet(FI, Chunk, FilePos)
                         StartPos = 1
                         Do
                             ' The search ignores case because CompareMethod.Text is used.
                             FoundAt = InStr(CInt(StartPos), Chunk, Where, CompareMethod.Text)
                             If FoundAt = 0 Then Exit Do
                             ' This converts a byte offset into a record number. With REGLEN 100,
-                            ' FilePos 1 and FoundAt 250, the result is Int(251 / 100) + 1 = 3.
-                            NREG = CLng(Int((FilePos + FoundAt) / REGLEN) + 1)
+                            ' FilePos 1 and FoundAt 250, the result is Int(249 / 100) + 1 = 3.
+                            NREG = CLng(Int((FilePos + FoundAt - 2) / REGLEN) + 1)
                             NNregs.Add(NREG)
-                            ' The next search resumes at the end of the matched record, so one
-                            ' record is added at most once per block.
-                            StartPos = NREG * REGLEN - FilePos
+                            ' The next search resumes after the matched record, so one record is
+                            ' added at most once per block.
+                            StartPos = NREG * REGLEN - FilePos + 2
                         Loop
                         FilePos = FilePos + BlockSize
                     Loop
             End Select
         End If
-        ' NNregs is ByRef, and the DoSearch branches replace it, so the caller's variable refers
-        ' to the same list that is returned.
-        Return NNregs
+        ' Each record is returned once, so one that an earlier OR condition already listed is not
+        ' listed again.
+        Return New System.Collections.ArrayList(NNregs.Cast(Of Object).Select(Function(R) CLng(R)).Distinct().ToArray())
 3:
     End Function
 

@@ -43,13 +43,13 @@ Partial Public Class NSFile
                 Do
                     Position = InStr(K1, Buffer, SearchTxt, CM)
                     If Position = 0 Then Exit Do
-                    ' With K2 1, Position 150 and REGLEN 100, Int(151 / 100) + 1 gives record 2,
+                    ' With K2 1, Position 150 and REGLEN 100, Int(149 / 100) + 1 gives record 2,
                     ' which spans file bytes 101 to 200.
-                    Dim NNreg As Integer = Int((K2 + Position) / REGLEN) + 1
+                    Dim NNreg As Integer = Int((K2 + Position - 2) / REGLEN) + 1
                     NNregs.Add(NNreg)
-                    ' The scan resumes near the end of the matched record, so one record is
-                    ' normally added once, not once per hit.
-                    K1 = (NNreg * REGLEN) - K2
+                    ' The scan resumes after the matched record, so one record is added once, not
+                    ' once per hit.
+                    K1 = (NNreg * REGLEN) - K2 + 2
                 Loop
                 K2 = K2 + LenChunk
             Loop
@@ -58,12 +58,12 @@ Partial Public Class NSFile
                 FileGet(FI, Buffer, K2)
                 K1 = 1
                 Do
-                    ' A field search always compares case-insensitively, whatever IsText says.
-                    Position = InStr(K1, Buffer, SearchTxt, CompareMethod.Text)
+                    ' Text compares case-insensitively; binary numbers compare byte for byte.
+                    Position = InStr(K1, Buffer, SearchTxt, CM)
                     If Position = 0 Then Exit Do
-                    K = Int((K2 + Position) \ REGLEN) + 1
+                    K = Int((K2 + Position - 2) \ REGLEN) + 1
                     ' PStr is the match's 1-based position inside its record. With REGLEN 100, K2
-                    ' 1 and Position 150, K is 151 \ 100 + 1 = 2 and PStr is 150 + 1 - 100 - 1 =
+                    ' 1 and Position 150, K is 149 \ 100 + 1 = 2 and PStr is 150 + 1 - 100 - 1 =
                     ' 50, so the match sits at byte 50 of record 2.
                     Dim PStr As Integer = Position + K2 - (K - 1) * REGLEN - 1
                     ' An offset of zero or less is brought back into the range 1 to REGLEN.
@@ -73,7 +73,7 @@ Partial Public Class NSFile
                     ' therefore have an entry at KeyField + 1.
                     If PStr > O(KeyField) And ((PStr + Len(SearchTxt)) <= O(KeyField + 1) + 1) Then 'And Text that begins in the right position to the left beginning of the field with key KeyField+1
                         NNregs.Add(K)
-                        K1 = (K * REGLEN) - K2
+                        K1 = (K * REGLEN) - K2 + 2
                     Else
                         ' A hit outside the field moves on by one character, so a later hit in the
                         ' same record can still count.
@@ -208,7 +208,7 @@ ECLA:
                         Case Tipus.tgDouble, Tipus.tgDoubleAS, Tipus.tgIntegerH To Tipus.tgIntegerHR
                             If GetDouble(NNreg, Operador) >= MinD Then A = True
                         Case Else
-                            If GetField(NNreg, Operador, False) >= EQS Then A = True
+                            If GetField(NNreg, Operador, True) >= EQS Then A = True
                     End Select
                     If A = True Then oNNregs.Add(NNreg)
                     If IsMuch Then
@@ -232,7 +232,7 @@ ECLA:
                         Case Tipus.tgDouble, Tipus.tgDoubleAS, Tipus.tgIntegerH To Tipus.tgIntegerHR
                             If GetDouble(NNreg, Operador) <= MinD Then A = True
                         Case Else
-                            If GetField(NNreg, Operador, False) <= EQS Then A = True
+                            If GetField(NNreg, Operador, True) <= EQS Then A = True
                     End Select
                     If A = True Then oNNregs.Add(NNreg)
                     If IsMuch Then
@@ -256,7 +256,7 @@ ECLA:
                         Case Tipus.tgDouble, Tipus.tgDoubleAS, Tipus.tgIntegerH To Tipus.tgIntegerHR
                             If GetDouble(NNreg, Operador) = MinD Then A = True
                         Case Else
-                            If GetField(NNreg, Operador, False) = EQS Then A = True
+                            If GetField(NNreg, Operador, True) = EQS Then A = True
                     End Select
                     If A = True Then oNNregs.Add(NNreg)
                     If IsMuch Then
@@ -280,7 +280,7 @@ ECLA:
                         Case Tipus.tgDouble, Tipus.tgDoubleAS, Tipus.tgIntegerH To Tipus.tgIntegerHR
                             If GetDouble(NNreg, Operador) > MinD Then A = True
                         Case Else
-                            If GetField(NNreg, Operador, False) > EQS Then A = True
+                            If GetField(NNreg, Operador, True) > EQS Then A = True
                     End Select
                     If A = True Then oNNregs.Add(NNreg)
                     If IsMuch Then
@@ -304,7 +304,7 @@ ECLA:
                         Case Tipus.tgDouble, Tipus.tgDoubleAS, Tipus.tgIntegerH To Tipus.tgIntegerHR
                             If GetDouble(NNreg, Operador) < MinD Then A = True
                         Case Else
-                            If GetField(NNreg, Operador, False) < EQS Then A = True
+                            If GetField(NNreg, Operador, True) < EQS Then A = True
                     End Select
                     If A = True Then oNNregs.Add(NNreg)
                     If IsMuch Then
@@ -353,7 +353,7 @@ ECLA:
                         Case Tipus.tgDouble, Tipus.tgDoubleAS, Tipus.tgIntegerH To Tipus.tgIntegerHR
                             If GetDouble(NNreg, Operador) = EQS Then A = False
                         Case Else
-                            If GetField(NNreg, Operador, False) = EQS Then A = False
+                            If GetField(NNreg, Operador, True) = EQS Then A = False
                     End Select
                     If A = True Then oNNregs.Add(NNreg)
                     If IsMuch Then
@@ -389,7 +389,7 @@ ECLA:
                 ' Trim then removes. AND_P + 4 does the same for " AND ".
                 Parametros = Trim(Mid(Parametros, OR_P + 3))
                 If Condition = 0 Then
-                    NNregs = FilterOrProcess(Subcadena, NNregs, Parametros)
+                    NNregs = FilterOrProcess(Subcadena, NNregs, "")
                 Else
                     NNregs = FilterAndProcess(Subcadena, NNregs)
                 End If
@@ -416,7 +416,7 @@ ECLA:
                 Subcadena = Trim(Left(Parametros, OR_P - 1))
                 Parametros = Trim(Mid(Parametros, OR_P + 3))
                 If Condition = 0 Then
-                    NNregs = FilterOrProcess(Subcadena, NNregs, Parametros)
+                    NNregs = FilterOrProcess(Subcadena, NNregs, "")
                 Else
                     NNregs = FilterAndProcess(Subcadena, NNregs)
                 End If

@@ -352,13 +352,13 @@ Partial Public Class NSFile
 
         ' A field number of -1 stops here before it can index D.
         If KeyField = -1 Then Exit Sub
-        ' Numeric types go through Vax and type 5 through CFECHA. Type 62 keeps the value exactly
-        ' as written.
+        ' Numeric types go through Vax and type 5 through CorFecha, to its stored form. Type 62
+        ' keeps the value exactly as written.
         Select Case D(KeyField)
             Case 1 To 4, 6, 80 To 89
                 KeyValue = Vax(KeyValue)
             Case 5
-                KeyValue = CFECHA(KeyValue)
+                KeyValue = CorFecha(KeyValue)
             Case 62
                 'NOTHING
             Case Else
