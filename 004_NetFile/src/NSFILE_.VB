@@ -282,7 +282,8 @@ NextItem:
                 c(tempvar) = Left(Kripto(M_Fields(tempvar)) & Space(CC(tempvar)), CC(tempvar))
                 FilePut(FI, c(tempvar), , False)
             Case 65
-                PutDateTime(NNreg, tempvar, M_Fields(tempvar))
+                ' An unset value is stored as the empty date-time.
+                PutDateTime(NNreg, tempvar, If(M_Fields(tempvar) = "", Nothing, CDate(M_Fields(tempvar))))
             Case Else
                 c(tempvar) = Left(M_Fields(tempvar) & _
                     Space(CC(tempvar)), CC(tempvar))

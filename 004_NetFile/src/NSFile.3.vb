@@ -321,7 +321,7 @@ ECLA:
                     A = False
                     Select Case D(Operador)
                         Case Tipus.tgString
-                            If GetInteger(NNreg, Operador) Like EQS Then A = True
+                            If GetShort(NNreg, Operador) Like EQS Then A = True
                         Case Tipus.tgInteger
                             If GetInteger(NNreg, Operador) Like EQS Then A = True
                         Case Tipus.tgSingle, Tipus.tgCurrency
@@ -347,6 +347,8 @@ ECLA:
                     A = True
                     Select Case D(Operador)
                         Case Tipus.tgString
+                            If GetShort(NNreg, Operador) = EQS Then A = False
+                        Case Tipus.tgInteger
                             If GetInteger(NNreg, Operador) = EQS Then A = False
                         Case Tipus.tgSingle, Tipus.tgCurrency
                             If GetSingle(NNreg, Operador) = EQS Then A = False

@@ -77,6 +77,9 @@ Public Class FilterTests
     <InlineData("(codigo = A001 or codigo = B002) and (cantidad = 7)", "B002")>
     <InlineData("ABS(codigo = A001)", "A001")>
     <InlineData("\2\ab", "A001,B001")>
+    <InlineData("grupo = ab and corto <> 3", "B001")>
+    <InlineData("grupo = cd and cantidad <> 7", "")>
+    <InlineData("grupo = cd and corto LIKE 9", "B002")>
     Sub PatternsAndCombinedConditions(ByVal Condition As String, ByVal Expected As String)
         Dim T As NSFile = Articles()
         Assert.Equal(Expected, Codes(T, Condition))

@@ -58,6 +58,18 @@ Public Class WriteTests
     End Sub
 
     <Fact>
+    Sub AddNewWithTheDateTimeUnsetStoresTheEmptyDateTime()
+        Dim T As NSFile = Open(NewFolder())
+        T.AddNew() : T.Fields("documento") = "000002" : T.Fields("nombre") = "Luis" : T.Fields("tipo") = "F"
+        T.Update()
+        T.MoveFirst()
+        Assert.Equal({"000002", "0"}, {T.Fields("documento"), T.Fields("largo")})
+        ' The zero date-time, which Fields writes as its time alone.
+        Assert.Equal(Date.MinValue, CDate(T.Fields("cuando")))
+        T.CloseDB()
+    End Sub
+
+    <Fact>
     Sub EditWritesEachFieldToItsWidthAndMovesTheRecordWhenItsKeyChanges()
         Dim T As NSFile = Open(NewFolder())
         Add(T, "000001", "Ana") : Add(T, "000002", "Luis") : Add(T, "000003", "Eva")
