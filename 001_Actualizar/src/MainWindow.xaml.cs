@@ -85,7 +85,7 @@ namespace Actualizar
                         {
                             String nameexe = item.MainModule.FileName.ToLower();
 
-                            if (nameexe.Contains(s.ToString()))
+                            if (nameexe == Path.Combine(_direX, s).ToLower())
                             {
                                 item.Kill();
                                 item.WaitForExit();
@@ -129,7 +129,15 @@ namespace Actualizar
             using (WebClient client = new WebClient())
             {
                 client.Encoding = System.Text.Encoding.GetEncoding(1252);
-                mejora = client.DownloadString(uriMejora);
+                try
+                {
+                    mejora = await client.DownloadStringTaskAsync(uriMejora);
+                }
+                catch (WebException ex)
+                {
+                    MessageBox.Show(ex.Message, "Atención", MessageBoxButton.OK, MessageBoxImage.Error);
+                    return;
+                }
             }
 
             string[] listamejoras = mejora.Split('\n');
@@ -161,10 +169,6 @@ namespace Actualizar
             String ejecutable = "";
             String localPath = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile) + "\\Downloads";
 
-            //Abriendo la barra
-            barraP.Visibility = Visibility.Visible;
-            lblProceso.Content = "Descargando Actualización";
-
             var gri = clgriD.SelectedItems;
             foreach (DataRowView dr in gri)
             {
@@ -172,6 +176,10 @@ namespace Actualizar
             }
             if (String.IsNullOrEmpty(versionEXE)) return;
             if (versionEXE.IndexOfAny(Path.GetInvalidFileNameChars()) >= 0) return;
+
+            //Abriendo la barra
+            barraP.Visibility = Visibility.Visible;
+            lblProceso.Content = "Descargando Actualización";
 
             using (WebClient client = new WebClient())
             {
@@ -187,6 +195,11 @@ namespace Actualizar
                     barraP.Value = 0;
                     barraP.Visibility = Visibility.Hidden;
                     lblProceso.Content = "";
+                    if (e.Error != null)
+                    {
+                        MessageBox.Show(e.Error.Message, "Atención", MessageBoxButton.OK, MessageBoxImage.Error);
+                        return;
+                    }
 
                     String filelocal = localPath + "\\setup" + versionEXE + ".exe";
                     this.CerrandoAPP(filelocal);
