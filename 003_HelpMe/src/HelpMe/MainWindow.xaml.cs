@@ -77,7 +77,7 @@ namespace HelpMe
 			if(this.RepeatList.Count>0) {
 				// Ordinal, case-sensitive match on the reason alone, so changing other fields does
 				// not make a new request.
-				if(this.RepeatList[0].Motivo.Equals(this.clMotivo.Text)) {
+				if(this.RepeatList[0].Motivo.Equals(this.clMotivo.Text.Trim())) {
 					MessageBox.Show("Ya esta orden ha sido enviada. No necesita enviarla de nuevo","NOTA",MessageBoxButton.OK,MessageBoxImage.Hand);
 					return await Task.FromResult(true);
 				}
@@ -152,6 +152,8 @@ namespace HelpMe
 				MessageBox.Show("La orden ha sido enviada con Exito. En breve el servicio técnico se pondrá en contacto con usted","Nota Informativa",MessageBoxButton.OK,MessageBoxImage.Information);
 				result = true;
 			}
+			response.Dispose();
+			httpClient.Dispose();
 
 			if(result) {
 
@@ -193,9 +195,12 @@ namespace HelpMe
 		private async void botEnviar_Click(object sender, RoutedEventArgs e)
 		{
 
-			await SendData();
-			// Contact details are saved even when validation or sending fails. Only an exception
-			// from SendData skips this.
+			try {
+				await SendData();
+			} catch(Exception ex) when(ex is HttpRequestException || ex is TaskCanceledException) {
+				MessageBox.Show("No se ha podido enviar la orden: " + ex.Message,"Atención",MessageBoxButton.OK,MessageBoxImage.Error);
+			}
+			// Contact details are saved even when validation or sending fails.
 			GrabaRegistros();
 
 		}

@@ -186,6 +186,7 @@ namespace JalviRen
 					if (!(myReg == null)) {
 						Var_Reg = myReg.ToString();
 					}
+					registryKey.Close();
 				}
 			} catch {
 			}
@@ -211,9 +212,11 @@ namespace JalviRen
 			if (Registry.CurrentUser.GetValue(@"SOFTWARE\TELROLIA\" + Programa + "\\" + Seccion, key) == null) {
 				RegistryKey Registro0 = Registry.CurrentUser.CreateSubKey(@"SOFTWARE\TELROLIA\" + Programa + "\\" + Seccion);
 				Registro0.SetValue(key, Value);
+				Registro0.Close();
 			} else {
 				RegistryKey Registro = Registry.CurrentUser.CreateSubKey(@"SOFTWARE\TELROLIA\" + Programa + "\\" + Seccion);
 				Registro.SetValue(key, Value);
+				Registro.Close();
 			}
 		}
 	}
@@ -255,7 +258,7 @@ namespace JalviRen
 					if(T == 2 || T == 5) {
 						V += ":";
 						(ctrl as TextBox).Text = V.Trim();
-						(ctrl as TextBox).SelectionStart = (ctrl as TextBox).SelectionStart + 1;
+						(ctrl as TextBox).SelectionStart = T + 1;
 					}
 					if((T == lgth)) {
 						System.Console.Beep();
