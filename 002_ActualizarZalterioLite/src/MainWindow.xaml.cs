@@ -140,7 +140,10 @@ namespace ActualizarZalterioLite
                         convertFolderDroid = textcommand[4].Replace("%", " ");
                         Folderldroid = convertFolderDroid + "\\" + ficheroDown;
 
-                        await Task.Run(() => DescargaFicheroFTP(WebFtp + CarpetaWebFTP + numeroRegistro + "/Pagos/" + ficheroDown, Folderldroid));
+                        if (!await Task.Run(() => DescargaFicheroFTP(WebFtp + CarpetaWebFTP + numeroRegistro + "/Pagos/" + ficheroDown, Folderldroid)))
+                        {
+                            MessageBox.Show("Problema de sincronización con " + ficheroDown);
+                        }
                         this.Close();
                         break;
 
@@ -465,7 +468,16 @@ namespace ActualizarZalterioLite
                 return;
             }
             //cargamos el fichero PDF sin firma
-            PdfDocument inputDocument = PdfReader.Open(GBapp.RutaPDF + "\\" + GBapp.NamePDF + ".pdf", PdfDocumentOpenMode.Import);
+            PdfDocument inputDocument;
+            try
+            {
+                inputDocument = PdfReader.Open(GBapp.RutaPDF + "\\" + GBapp.NamePDF + ".pdf", PdfDocumentOpenMode.Import);
+            }
+            catch (Exception errorcatch)
+            {
+                MessageBox.Show(errorcatch.Message);
+                return;
+            }
 
             //nuevo PDF
             PdfDocument outputDocument = new PdfDocument();
