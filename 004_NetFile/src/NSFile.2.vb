@@ -164,7 +164,7 @@ Partial Public Class NSFile
                         ' Is less than 5 (1 generated, 2 main Files 1,2)
                         ' And the code does not like to take more than 5 Files.
                     Else
-                        Filters = Split(Resto, "AND")
+                        Filters = Split(Resto, " AND ")
                         IdxArray = GetFilterData(Filters, e)
                         ' Slot 0 of the filter list is overwritten with this condition, so the
                         ' walk below always tests it first.
@@ -206,8 +206,8 @@ Partial Public Class NSFile
                                 For REG = 0 To UBound(IdxArray)
                                     ' Each case rejects the record when its test holds. Case 1
                                     ' keeps field values at or above KeyValue, case 2 keeps values
-                                    ' at or below it, and so on. Case 6 sets MATCH from the
-                                    ' pattern alone, compared against the upper-cased field.
+                                    ' at or below it, and so on. Case 6 rejects the record when
+                                    ' the upper-cased field does not match the pattern.
                                     Select Case IdxArray(REG).Condition
                                         Case 1 ' Less than
                                             If GetField(NREG, IdxArray(REG).Keyfield, True) < IdxArray(REG).KeyValue Then
@@ -244,6 +244,7 @@ Partial Public Class NSFile
                                                 MATCH = True
                                             Else
                                                 MATCH = False
+                                                Exit For
                                             End If
                                     End Select
                                 Next REG
@@ -279,10 +280,9 @@ Partial Public Class NSFile
                     ' This search will return the recno of the
                     ' ContainerFile For >= match
                     Fabsp()
-                    ' When Fabsp reports FOF_NOCONFIRMATION this jumps to the label after the
-                    ' Return, so the function ends without returning NNregs and the caller gets
-                    ' Nothing instead of a list.
-                    If Erro = FOF_NOCONFIRMATION Then GoTo 3
+                    ' When Fabsp reports FOF_NOCONFIRMATION the key is empty, so there is nothing to
+                    ' walk and NNregs is returned as it is.
+                    If Erro = FOF_NOCONFIRMATION Then Return NNregs
                     ' Any result other than 15 is reset to 0, so the forward walk runs even when
                     ' the seek was inexact.
                     If Erro <> 15 Then Erro = 0

@@ -253,7 +253,7 @@ Partial Public Class NSFile
             End If
         End While
         If Len(Trim(Parametros)) > 0 Then
-            Return FilterProcess(Parameter, Aa, Condition)
+            Return FilterProcess(Trim(Mid(Parametros, 4)), Aa, Condition)
         Else
             Return Aa
         End If

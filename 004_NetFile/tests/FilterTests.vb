@@ -80,6 +80,8 @@ Public Class FilterTests
     <InlineData("grupo = ab and corto <> 3", "B001")>
     <InlineData("grupo = cd and cantidad <> 7", "")>
     <InlineData("grupo = cd and corto LIKE 9", "B002")>
+    <InlineData("grupo = ab and nombre = arandela", "B001")>
+    <InlineData("(grupo = ab or grupo = cd) and (cantidad = 7) and nombre = tuerca", "A002")>
     Sub PatternsAndCombinedConditions(ByVal Condition As String, ByVal Expected As String)
         Dim T As NSFile = Articles()
         Assert.Equal(Expected, Codes(T, Condition))
@@ -142,6 +144,11 @@ Public Class FilterTests
         Assert.Equal(0, T.RecordCount)
         Assert.NotEqual(0, T.LastError)
         Assert.True(T.Eof)
+        For R As Integer = 1 To 4
+            T.Delete(R)
+        Next
+        T.Filter("codigo > A")
+        Assert.Equal(0, T.RecordCount)
         T.CloseDB()
     End Sub
 
