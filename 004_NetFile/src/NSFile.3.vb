@@ -137,7 +137,7 @@ ECLA:
             ' Near the end of the file the buffer shrinks to the bytes left. FError lets this
             ' shorter buffer be searched once more, then ends the loop at the FError check.
             If K2 + Len(Buffer) > LOF(FiMem) Then
-                Buffer = Space(CInt(LOF(FiMem)) - K2)
+                Buffer = Space(CInt(LOF(FiMem)) - K2 + 1)
                 FError = True
             End If
         Loop

@@ -328,7 +328,7 @@ Partial Public Class NSFile
                     ' An "=" value with "*" becomes a pattern match. If it is longer than the
                     ' field width, it is passed through CleanCondition; otherwise it is only
                     ' trimmed.
-                    If Len(KeyValue) > CC(KeyField) Then 'Cuando KeyValue contien patron de comparacion
+                    If KeyField <> -1 AndAlso Len(KeyValue) > CC(KeyField) Then 'Cuando KeyValue contien patron de comparacion
                         KeyValue = CleanCondition(KeyValue)
                     Else
                         KeyValue = Trim(KeyValue)
