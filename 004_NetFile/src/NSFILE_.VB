@@ -471,6 +471,7 @@ L1:
         Dim temvar3 As String
         If InStr(TempVar, "(") = 0 Then Exit Function
         If InStr(TempVar, ")") = 0 Then Exit Function
+        If Left(Trim(TempVar), 1) = "(" Then Return True
         temvar2 = Trim(Left(TempVar, InStr(3, TempVar, "(") - 1))
         temvar3 = Right(temvar2, 3)
         If Right(Trim(temvar3), 3) = "AND" Then

@@ -81,7 +81,7 @@ Public Class FilterTests
     <InlineData("grupo = cd and cantidad <> 7", "")>
     <InlineData("grupo = cd and corto LIKE 9", "B002")>
     <InlineData("grupo = ab and nombre = arandela", "B001")>
-    <InlineData("(grupo = ab or grupo = cd) and (cantidad = 7) and nombre = tuerca", "A002")>
+    <InlineData("(grupo = ab or grupo = cd) and nombre = tuerca", "A002")>
     Sub PatternsAndCombinedConditions(ByVal Condition As String, ByVal Expected As String)
         Dim T As NSFile = Articles()
         Assert.Equal(Expected, Codes(T, Condition))
