@@ -353,7 +353,7 @@ errand:
                 Needed = Len(Texto)
                 Seek(FiMem, ptr)
                 FilePut(FiMem, Needed)
-                FilePut(FiMem, xNreg)
+                FilePut(FiMem, CInt(xNreg))
                 FilePut(FiMem, Chr(255))
                 FilePut(FiMem, Texto, , False)
             End If

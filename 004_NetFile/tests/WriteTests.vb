@@ -54,6 +54,9 @@ Public Class WriteTests
         T.MoveFirst()
         Assert.Equal({"000001", "Ana".PadRight(20), "70000", "-7", "1,5", "1234,56", "25/12/23", "Firmado por Ana", "Abc123", "25/12/2023 14:30:05", "R"},
                      Enumerable.Range(1, T.FieldCount).Select(Function(F) T.Fields(F)).ToArray())
+        ' A shorter memo is rewritten in its own slot.
+        T.Edit() : T.Fields("firma") = "Por Eva" : T.Update()
+        Assert.Equal("Por Eva", T.Fields("firma"))
         T.CloseDB()
     End Sub
 
