@@ -199,7 +199,7 @@ Partial Public Class NSFile
         On Error GoTo errand
         regDesde = (CInt(NNreg) - 1) * REGLEN + 1 + O(wFieldFrom)
         Reghasta = (CInt(NNreg) - 1) * REGLEN + O(wFieldTo + 1)
-        Unlock(FI, regDesde)
+        Unlock(FI, regDesde, Reghasta)
 
         Exit Sub
 errand:

@@ -205,7 +205,7 @@ Partial Public Class NSFile
         ' O holds 0-based field offsets, and O(TP + 1) is the record end.
         PosIniNreg = (NNreg - 1) * REGLEN + 1 + O(PosIniFrom)
         PosEndNreg = (NNreg - 1) * REGLEN + O(PosEndTo + 1)
-        FileSystem.Lock(FI, PosIniNreg)
+        FileSystem.Lock(FI, PosIniNreg, PosEndNreg)
 d2:     Exit Sub
 ' Unlike the Put routines, this resumes at the exit rather than at the failing statement.
 d3:     NC = NC + 1
