@@ -207,12 +207,12 @@ Partial Public Class NSFile
         PosEndNreg = (NNreg - 1) * REGLEN + O(PosEndTo + 1)
         FileSystem.Lock(FI, PosIniNreg, PosEndNreg)
 d2:     Exit Sub
-' Unlike the Put routines, this resumes at the exit rather than at the failing statement.
+' Like the Put routines, this retries the failing lock, and raises 50223 after 500 tries.
 d3:     NC = NC + 1
         If NC > 500 Then
             VB.Information.Err().Raise(50223, , VB.Information.Err().Description & "  intentando bloquear registro")
         End If
-        Resume d2
+        Resume
     End Sub
     Private Sub PutDouble(ByRef NNreg As Long, ByRef Field As Integer, ByRef DCANT As Double)
         On Error GoTo e0
