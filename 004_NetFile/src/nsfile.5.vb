@@ -39,6 +39,7 @@ Partial Public Class NSFile
         Dim name1 As String
         Dim rango As Integer, tia As Integer
         Dim throw_err As Integer
+        Dim key_locked As Boolean
 
 
         Dim istr As String, sotr() As String, restr As String
@@ -102,11 +103,13 @@ Partial Public Class NSFile
                     istr2(rango) = sotr(rango + 3)
                 Next rango
 
-                ' The whole file is locked for the update, and only unlocked when the update
-                ' returns normally.
+                ' The whole file is locked for the update. key_locked stays True until it is
+                ' unlocked, so fofout unlocks it when the update fails.
                 FileLock(Key_File)
+                key_locked = True
                 Call delete_key(istr2, RESPONSE)
                 FileUnlock(Key_File)
+                key_locked = False
 
             Case 69  '-----  E  search_previous_before
                 initial_column = InStr(TextXX, separatore) + 1
@@ -145,8 +148,10 @@ Partial Public Class NSFile
                 Next rango
 
                 FileLock(Key_File)
+                key_locked = True
                 Call insert_keys(istr2)
                 FileUnlock(Key_File)
+                key_locked = False
 
             Case 75  'CLOSE FILE WRAPPER
                 FileClose(Key_File)
@@ -182,8 +187,10 @@ Partial Public Class NSFile
                 istr = Mid(TextXX, initial_column1, (initial_column2 - initial_column1 - 1))
                 name1 = Mid(TextXX, initial_column2)
                 FileLock(Key_File)
+                key_locked = True
                 Call replace_key(INIZIO, effettivo_RESPONSE, istr, name1)
                 FileUnlock(Key_File)
+                key_locked = False
 
             Case 83   'SEARCH_KEY
                 initial_column = InStr(TextXX, separatore) + 1
@@ -200,6 +207,7 @@ Partial Public Class NSFile
             Case Else
         End Select
 fofout:
+        If key_locked Then key_locked = False : FileUnlock(Key_File)
         ErroXX = ErroIdx
         Exit Sub
 
