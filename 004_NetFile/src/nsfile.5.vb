@@ -213,7 +213,7 @@ fofout:
 
 ErrHand:
         ' Error 52 gives 100, 63 gives 101, and 50224 gives 102. Any other error goes back to the
-        ' failing statement through Resume.
+        ' failing statement through Resume, and gives 102 on the 500th try.
         If Err.Number = 52 Then 'file number error
             ErroIdx = 100
 
@@ -234,7 +234,7 @@ ErrHand:
 
 
         throw_err = throw_err + 1
-        If (throw_err Mod 500) = 0 Then Err.Raise(50224, , Err.Description)
+        If (throw_err Mod 500) = 0 Then ErroIdx = 102 : Resume fofout
         If throw_err > 1000 Then
             ErroIdx = 100
             Resume fofout

@@ -69,6 +69,10 @@ Public Class ReadTests
         T.MoveLast()
         Assert.Equal("Carmen", Trim(T.Fields("nombre")))
         Assert.Equal("01/02/24", T.Fields("fecha"))
+        ' A key the table lacks fails in the key file, which reports it as error 102.
+        T.Index = 50
+        Assert.ThrowsAny(Of Exception)(Sub() T.MoveFirst())
+        Assert.Equal(102, Err.Number)
         T.CloseDB()
     End Sub
 
