@@ -578,6 +578,7 @@ errand:
 
         Dim FieldNo As Integer
         Dim Reghasta, regDesde As Integer, j As Integer
+        Dim Bloqueado As Boolean
         FieldNo = GetFieldNo(FieldN)
 
         On Error GoTo ErrAddfield
@@ -586,6 +587,7 @@ errand:
         regDesde = (NREG - 1) * REGLEN + 1 + O(FieldNo)
         Reghasta = (NREG - 1) * REGLEN + O(FieldNo + 1)
         Lock(FI, regDesde, Reghasta)
+        Bloqueado = True
 
         Select Case D(FieldNo)
             Case 1 'integer2
@@ -606,6 +608,7 @@ fin:
 ErrAddfield:
         j = j + 1
         If j > 500 Then
+            If Bloqueado Then Unlock(FI, regDesde, Reghasta)
             Err.Raise(50223, , Err.Description & "  intentando bloquear registro")
             Resume fin
         End If
