@@ -624,11 +624,14 @@ ErrAddfield:
 
         Dim Reghasta, regDesde As Integer, j As Integer
         Dim fieldNo As Integer
+        Dim Bloqueado As Boolean
 
         fieldNo = t(Field) + Offset
         On Error GoTo ErrAddfield
         regDesde = (NREG - 1) * REGLEN + 1 + O(fieldNo)
         Reghasta = (NREG - 1) * REGLEN + O(fieldNo + 1)
+        Lock(FI, regDesde, Reghasta)
+        Bloqueado = True
 
         Select Case D(fieldNo)
             Case 3, 7, 80 To 85 ' Double 7 es un formato de 3 flotantes IEEE de 8 bytes truncado a 4
@@ -642,11 +645,13 @@ ErrAddfield:
             Case Else
                 PutField(NREG, fieldNo, Str(Val(GetField(NREG, fieldNo, False)) + AddValue))
         End Select
+        Unlock(FI, regDesde, Reghasta)
 fin:
         Exit Function
 ErrAddfield:
         j = j + 1
         If j > 500 Then
+            If Bloqueado Then Unlock(FI, regDesde, Reghasta)
             Err.Raise(50223, , Err.Description & "  intentando bloquear registro")
             Resume fin
         End If
