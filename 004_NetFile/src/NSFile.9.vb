@@ -48,9 +48,8 @@ Partial Public Class NSFile
                                    VB.Mid$(fh, 2, 1)
                         Else
                             Dim Years As Integer
-                            ' Plain conversion raises on non-numeric text, unlike Val in the other
-                            ' branch, which gives 0 and so 20xx.
-                            Years = VB.Left$(fh, 2)
+                            ' Val, as in the other branch, gives 0 for non-numeric text, and so 20xx.
+                            Years = VB.Val(VB.Left$(fh, 2))
                             ' Two-digit years below 60 are taken as 20xx and the rest as 19xx. For
                             ' example, "451225" becomes "25/12/2045" and "991225" becomes
                             ' "25/12/1999".
