@@ -5,9 +5,9 @@ Partial Public Class NSFile
 
 
     ''' <summary>
-    ''' Dates of 10 chars go through LFECHA and 8 chars through CFECHA. Other date lengths add
-    ''' nothing to the key. Parts are concatenated with no separator, so each part must already have
-    ''' its full key width.
+    ''' Dates of 10 chars go through LFECHA and 8 chars through CFECHA. Other date lengths go
+    ''' through LFECHA in their short date form. Parts are concatenated with no separator, so each
+    ''' part must already have its full key width.
     ''' </summary>
     Public Function SeekKey(ByRef KeyValues As String(), Optional ByRef SeekOption As SeekEnum = SeekEnum.adseekfirsteq) As Integer
         ' busca pero no funciona con varios index por ser un solo indice el utilizado
@@ -22,7 +22,7 @@ Partial Public Class NSFile
                 ElseIf Len(KeyValues(i)) = 8 Then
                     keys = keys & CFECHA(KeyValues(i))
                 Else
-                    fecha = LFECHA(CDate(KeyValues(i)).ToShortDateString)
+                    keys = keys & LFECHA(CDate(KeyValues(i)).ToShortDateString)
                 End If
             Else
                 keys = keys & KeyValues(i)

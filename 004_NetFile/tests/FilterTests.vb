@@ -178,6 +178,7 @@ Public Class FilterTests
         Assert.Equal(4, T.SeekKey({"cd", "B002"}))
         T.Index = 4
         Assert.Equal(2, T.SeekKey({"15/03/2023"}))
+        Assert.Equal(2, T.SeekKey({"15/3/2023"}))
         T.CloseDB()
     End Sub
 
