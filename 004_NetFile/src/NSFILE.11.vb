@@ -5,9 +5,9 @@ Partial Public Class NSFile
 
 
     ''' <summary>
-    ''' Dates of 10 chars go through LFECHA and 8 chars through CFECHA. Other date lengths add
-    ''' nothing to the key. Parts are concatenated with no separator, so each part must already have
-    ''' its full key width.
+    ''' Dates of 10 chars go through LFECHA and 8 chars through CFECHA. Other date lengths go
+    ''' through LFECHA in their short date form. Parts are concatenated with no separator, so each
+    ''' part must already have its full key width.
     ''' </summary>
     Public Function SeekKey(ByRef KeyValues As String(), Optional ByRef SeekOption As SeekEnum = SeekEnum.adseekfirsteq) As Integer
         ' busca pero no funciona con varios index por ser un solo indice el utilizado
@@ -22,7 +22,7 @@ Partial Public Class NSFile
                 ElseIf Len(KeyValues(i)) = 8 Then
                     keys = keys & CFECHA(KeyValues(i))
                 Else
-                    fecha = LFECHA(CDate(KeyValues(i)).ToShortDateString)
+                    keys = keys & LFECHA(CDate(KeyValues(i)).ToShortDateString)
                 End If
             Else
                 keys = keys & KeyValues(i)
@@ -199,7 +199,7 @@ Partial Public Class NSFile
         On Error GoTo errand
         regDesde = (CInt(NNreg) - 1) * REGLEN + 1 + O(wFieldFrom)
         Reghasta = (CInt(NNreg) - 1) * REGLEN + O(wFieldTo + 1)
-        Unlock(FI, regDesde)
+        Unlock(FI, regDesde, Reghasta)
 
         Exit Sub
 errand:
@@ -353,7 +353,7 @@ errand:
                 Needed = Len(Texto)
                 Seek(FiMem, ptr)
                 FilePut(FiMem, Needed)
-                FilePut(FiMem, xNreg)
+                FilePut(FiMem, CInt(xNreg))
                 FilePut(FiMem, Chr(255))
                 FilePut(FiMem, Texto, , False)
             End If
@@ -578,6 +578,7 @@ errand:
 
         Dim FieldNo As Integer
         Dim Reghasta, regDesde As Integer, j As Integer
+        Dim Bloqueado As Boolean
         FieldNo = GetFieldNo(FieldN)
 
         On Error GoTo ErrAddfield
@@ -586,6 +587,7 @@ errand:
         regDesde = (NREG - 1) * REGLEN + 1 + O(FieldNo)
         Reghasta = (NREG - 1) * REGLEN + O(FieldNo + 1)
         Lock(FI, regDesde, Reghasta)
+        Bloqueado = True
 
         Select Case D(FieldNo)
             Case 1 'integer2
@@ -606,6 +608,7 @@ fin:
 ErrAddfield:
         j = j + 1
         If j > 500 Then
+            If Bloqueado Then Unlock(FI, regDesde, Reghasta)
             Err.Raise(50223, , Err.Description & "  intentando bloquear registro")
             Resume fin
         End If
@@ -621,11 +624,14 @@ ErrAddfield:
 
         Dim Reghasta, regDesde As Integer, j As Integer
         Dim fieldNo As Integer
+        Dim Bloqueado As Boolean
 
         fieldNo = t(Field) + Offset
         On Error GoTo ErrAddfield
         regDesde = (NREG - 1) * REGLEN + 1 + O(fieldNo)
         Reghasta = (NREG - 1) * REGLEN + O(fieldNo + 1)
+        Lock(FI, regDesde, Reghasta)
+        Bloqueado = True
 
         Select Case D(fieldNo)
             Case 3, 7, 80 To 85 ' Double 7 es un formato de 3 flotantes IEEE de 8 bytes truncado a 4
@@ -639,11 +645,13 @@ ErrAddfield:
             Case Else
                 PutField(NREG, fieldNo, Str(Val(GetField(NREG, fieldNo, False)) + AddValue))
         End Select
+        Unlock(FI, regDesde, Reghasta)
 fin:
         Exit Function
 ErrAddfield:
         j = j + 1
         If j > 500 Then
+            If Bloqueado Then Unlock(FI, regDesde, Reghasta)
             Err.Raise(50223, , Err.Description & "  intentando bloquear registro")
             Resume fin
         End If

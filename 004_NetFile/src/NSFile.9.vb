@@ -48,9 +48,8 @@ Partial Public Class NSFile
                                    VB.Mid$(fh, 2, 1)
                         Else
                             Dim Years As Integer
-                            ' Plain conversion raises on non-numeric text, unlike Val in the other
-                            ' branch, which gives 0 and so 20xx.
-                            Years = VB.Left$(fh, 2)
+                            ' Val, as in the other branch, gives 0 for non-numeric text, and so 20xx.
+                            Years = VB.Val(VB.Left$(fh, 2))
                             ' Two-digit years below 60 are taken as 20xx and the rest as 19xx. For
                             ' example, "451225" becomes "25/12/2045" and "991225" becomes
                             ' "25/12/1999".
@@ -205,14 +204,14 @@ Partial Public Class NSFile
         ' O holds 0-based field offsets, and O(TP + 1) is the record end.
         PosIniNreg = (NNreg - 1) * REGLEN + 1 + O(PosIniFrom)
         PosEndNreg = (NNreg - 1) * REGLEN + O(PosEndTo + 1)
-        FileSystem.Lock(FI, PosIniNreg)
+        FileSystem.Lock(FI, PosIniNreg, PosEndNreg)
 d2:     Exit Sub
-' Unlike the Put routines, this resumes at the exit rather than at the failing statement.
+' Like the Put routines, this retries the failing lock, and raises 50223 after 500 tries.
 d3:     NC = NC + 1
         If NC > 500 Then
             VB.Information.Err().Raise(50223, , VB.Information.Err().Description & "  intentando bloquear registro")
         End If
-        Resume d2
+        Resume
     End Sub
     Private Sub PutDouble(ByRef NNreg As Long, ByRef Field As Integer, ByRef DCANT As Double)
         On Error GoTo e0
