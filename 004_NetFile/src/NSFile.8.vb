@@ -153,7 +153,7 @@ Partial Public Class NSFile
                 t(CAS(Mid(Header, Pos + 31, 2))) = Idx
                 FieldNames(Idx) = UCase(Trim(Mid(Header, Pos + 8, 23)))
             Next
-            O(NumFields + 1) = FieldPos + 1
+            O(NumFields + 1) = FieldPos
             REGLEN = FieldPos
             ReDim KeyLen(10)
             ReDim CMCLAVEN(10)

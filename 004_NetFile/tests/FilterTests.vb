@@ -70,6 +70,7 @@ Public Class FilterTests
     <InlineData("{LIKE} uerc", "A002")>
     <InlineData("{LIKE} pt", "A002")>
     <InlineData("* LIKE fr", "B002")>
+    <InlineData("pais LIKE sa", "")>
     <InlineData("codigo = A001 and nombre = tornillo", "A001")>
     <InlineData("cantidad = 7 and nombre = clavo", "B002")>
     <InlineData("grupo = ab or codigo = B002", "A001,B001,B002")>
