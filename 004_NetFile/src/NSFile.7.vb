@@ -678,7 +678,8 @@ Partial Public Class NSFile
         ' With byte-order-mark detection on, CurrentEncoding is settled only after a read. A file
         ' without a mark, or an empty file, reports Encoding.Default.
         If Not (reader.Peek() < 0) Then reader.Read()
-        Return reader.CurrentEncoding
+        GetEncoding = reader.CurrentEncoding
+        reader.Close()
 
     End Function
 
