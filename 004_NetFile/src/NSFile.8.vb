@@ -207,14 +207,14 @@ Partial Public Class NSFile
                 If Erro <> 0 Then
                     Try
                         ' An empty key file, or a failure to get its length, leads to a rebuild.
-                        If FileLen(FiName & Comun & ExtensionClaves) = 0 Then
+                        If FileLen(Direc & FiName & Comun & ExtensionClaves) = 0 Then
                             MustRebuild = True
-                        Else
-                            Err.Raise(50102, , "Error indexados " & Erro & "  " & text)
                         End If
                     Catch ex As Exception
                         MustRebuild = True
                     End Try
+                    ' Any other open error is reported, raised outside the Try so it is not caught there.
+                    If Not MustRebuild Then Err.Raise(50102, , "Error indexados " & Erro & "  " & text)
                 End If
             End If
             File_Name = FiName

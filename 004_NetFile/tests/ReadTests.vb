@@ -101,4 +101,15 @@ Public Class ReadTests
         Assert.Equal(50100, Err.Number)
         Assert.Contains("La tabla falta no existe", Raised.Message)
     End Sub
+
+    ' Opened write-only, the existing key file cannot be read: that is reported, not rebuilt.
+    <Fact>
+    Public Sub AKeyFileThatCannotBeOpenedRaises50102AndIsKept()
+        Receipts().CloseDB()
+        Dim Keys As String = System.IO.Directory.GetFiles(Native(Dir), "*.NSC")(0)
+        Dim Before() As Byte = System.IO.File.ReadAllBytes(Keys)
+        Assert.ThrowsAny(Of Exception)(Sub() Call New NSFile().OpenFile(Dir & "cajas01.nsd", Dir, OpenAccess.Write))
+        Assert.Equal(50102, Err.Number)
+        Assert.Equal(Before, System.IO.File.ReadAllBytes(Keys))
+    End Sub
 End Class
