@@ -561,7 +561,7 @@ ErrorHandler:
             ' blanked below.
             text = "D\" & DNreg & "\Y\" & Str(FI) & GetJustKeys(DNreg)
             Fabsp()
-            If Erro <> 0 Then Err.Raise(50220, , "Error indexados anulando registro: " & m_TableName)
+            If Erro <> 0 Then unLockfield(DNreg, 0, 0) : Err.Raise(50220, , "Error indexados anulando registro: " & m_TableName)
             ' A deleted record keeps its slot. It becomes all NUL bytes with "ANULADO" in the
             ' first seven.
             Blank = New String(Chr(0), REGLEN)
