@@ -89,7 +89,10 @@ Partial Public Class NSFile
                 On Error Resume Next
                 Lock(FI)
                 If Err.Number Then
-                    Err.Raise(Err.Number, , "No se puede Rebuild si el archivo está en uso por otro usuario")
+                    ' Resume Next would skip the Raise too, so it is turned off, which clears Err.
+                    Dim LockErr As Integer = Err.Number
+                    On Error GoTo 0
+                    Err.Raise(LockErr, , "No se puede Rebuild si el archivo está en uso por otro usuario")
                     Exit Function
                 End If
                 ComunAnt = Comun
@@ -584,7 +587,9 @@ erro_creando:
                 Lock(FI)
 
                 If Err.Number Then
-                    Err.Raise(Err.Number, , "No se puede Rebuild si el archivo está en uso por otro usuario")
+                    Dim LockErr As Integer = Err.Number
+                    On Error GoTo 0
+                    Err.Raise(LockErr, , "No se puede Rebuild si el archivo está en uso por otro usuario")
                     Exit Function
                 End If
 
