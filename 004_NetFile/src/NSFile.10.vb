@@ -95,6 +95,7 @@ Partial Public Class NSFile
                     Err.Raise(LockErr, , "No se puede Rebuild si el archivo está en uso por otro usuario")
                     Exit Function
                 End If
+                On Error GoTo erro_creando
                 ComunAnt = Comun
                 ' The rebuilt data is later taken from File_Name & "ZZ.NSd", so any stale ZZ file
                 ' is deleted first. Comun must go back to ComunAnt once the copy is done.
@@ -592,6 +593,7 @@ erro_creando:
                     Err.Raise(LockErr, , "No se puede Rebuild si el archivo está en uso por otro usuario")
                     Exit Function
                 End If
+                On Error GoTo ErrorDeRebuild
 
                 ComunAnt = Comun
                 Comun = "ZZ"
