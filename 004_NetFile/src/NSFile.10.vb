@@ -47,7 +47,7 @@ Partial Public Class NSFile
         Dim Bloque As String = ""
         Dim MemoFile As Integer = 0
         Dim KeysLen() As Integer
-        Dim NumCla As Integer
+        Dim NumCla As Integer = ClNum
 
         Dim NomArch As String
         Dim TRest As Integer
@@ -255,7 +255,8 @@ Partial Public Class NSFile
         'Recreando el archivo de claves
         ReDim KeysLen(ClNum)
         ' KeysLen(i) is the sum of the part lengths, for example parts of 6 and 4 give 10. The
-        ' first index whose total is 0 ends the list, and NumCla counts the indexes before it.
+        ' first index whose total is 0 ends the list, and NumCla counts the indexes before it
+        ' (all ClNum when none is 0).
         For i = 1 To ClNum
             KeysLen(i) = 0
             For j = 1 To CMCLAVEN(i)

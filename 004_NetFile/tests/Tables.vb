@@ -17,7 +17,7 @@ Module Tables
         Return WindowsName.Replace("\", "/")
     End Function
 
-    ' Fields as "name:type:length"; key parts as "key:field:start:length".
+    ' Fields as "name:type:length"; key parts as "key:field:start:length" (key 10 is stored as ":").
     Sub Define(ByVal Folder As String, ByVal Table As String, ByVal Description As String, ByVal Fields() As String, Optional ByVal KeyParts() As String = Nothing)
         Dim Header As New System.Text.StringBuilder(Two(Fields.Length) & Space(6) & Description.PadRight(25))
         For Number As Integer = 1 To Fields.Length
@@ -26,7 +26,7 @@ Module Tables
         Next
         For Each Part As String In If(KeyParts, New String() {})
             Dim K() As String = Part.Split(":"c)
-            Header.Append("I" & K(0) & Two(CInt(K(1))) & Two(CInt(K(2))) & Two(CInt(K(3))) & Space(25))
+            Header.Append("I" & ChrW(48 + CInt(K(0))) & Two(CInt(K(1))) & Two(CInt(K(2))) & Two(CInt(K(3))) & Space(25))
         Next
         System.IO.File.WriteAllText(Native(Folder & Table & ".nsa"), Header.ToString().PadRight(4000), System.Text.Encoding.GetEncoding(1252))
     End Sub

@@ -51,6 +51,22 @@ Public Class UpkeepTests
         Assert.DoesNotContain("Beatriz", System.IO.File.ReadAllText(Disk(Folder, "repa201.nsw")))
     End Sub
 
+    ' Ten keys, as many as a table takes: the key file Rebuild makes holds all ten.
+    <Fact>
+    Sub RebuildKeysATableWithAllTenIndexes()
+        Dim Folder As String = NewFolder()
+        Define(Folder, "DIEZC", "Diez claves", {"nombre:10:10"}, Enumerable.Range(1, 10).Select(Function(K) K & ":1:1:10").ToArray())
+        Dim T As New NSFile() : T.OpenFile(Folder & "diezc01.nsd", Folder)
+        T.Rebuild()
+        T.OpenFile(Folder & "diezc01.nsd", Folder)
+        For Each Name As String In {"Carlos", "Ana"}
+            T.AddNew() : T.Fields("nombre") = Name : T.Update()
+        Next
+        T.Index = 10
+        Assert.Equal(2L, T.SeekKey("ANA"))
+        T.CloseDB()
+    End Sub
+
     <Fact>
     Sub RebuildRefusesWhenNoTableIsOpen()
         Dim T As New NSFile()
