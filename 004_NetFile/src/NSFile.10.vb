@@ -320,8 +320,8 @@ Partial Public Class NSFile
 
             FileClose(FiMem)
             FileClose(MemoFile)
-            Kill(Direc & File_Name & ComunAnt & ".NSw")
-            Rename(Direc & File_Name & ComunAnt & ".zzz", Direc & File_Name & ComunAnt & ".NSW")
+            Kill(Direc & File_Name & Comun & ".NSw")
+            Rename(Direc & File_Name & Comun & ".zzz", Direc & File_Name & Comun & ".NSW")
         End If
         Rebuild = Erro
         FileClose()
@@ -768,8 +768,8 @@ erro_creando:
 
             FileClose(FiMem)
             FileClose(MemoFile)
-            Kill(Direc & File_Name & ComunAnt & ".NSw")
-            Rename(Direc & File_Name & ComunAnt & ".zzz", Direc & File_Name & ComunAnt & ".NSW")
+            Kill(Direc & File_Name & Comun & ".NSw")
+            Rename(Direc & File_Name & Comun & ".zzz", Direc & File_Name & Comun & ".NSW")
         End If
 
         RebuildOld = Erro

@@ -51,6 +51,19 @@ Public Class UpkeepTests
         Assert.DoesNotContain("Beatriz", System.IO.File.ReadAllText(Disk(Folder, "repa201.nsw")))
     End Sub
 
+    ' An empty table's memo file is replaced under its own name, not the unsuffixed table's.
+    <Theory, InlineData(False), InlineData(True)>
+    Sub RebuildOfAnEmptyTableReplacesItsOwnMemoFile(ByVal Old As Boolean)
+        Dim Folder As String = NewFolder()
+        Define(Folder, "REPA2", "Recibos", {"nombre:10:10", "firma:62:4"}, {"1:1:1:10"})
+        System.IO.File.WriteAllText(Native(Folder & "repa2.nsw"), "memo de otra tabla")
+        Dim T As New NSFile() : T.OpenFile(Folder & "repa201.nsd", Folder)
+        If Old Then T.RebuildOld() Else T.Rebuild()
+        T.CloseDB()
+        Assert.NotNull(Disk(Folder, "repa2.nsw"))
+        Assert.Null(Disk(Folder, "repa201.zzz"))
+    End Sub
+
     ' Ten keys, as many as a table takes: the key file Rebuild makes holds all ten.
     <Fact>
     Sub RebuildKeysATableWithAllTenIndexes()
