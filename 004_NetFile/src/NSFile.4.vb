@@ -630,9 +630,9 @@ L4:
         datafd = 1
         ' Writes the buffer from byte 1 up to just below NextPagePos in chunks of at most 32767
         ' characters.
-        While datafd < LastPos
+        While datafd <= LastPos
             If LastPos - Lendata < datafd Then
-                Lendata = LastPos - datafd
+                Lendata = LastPos - datafd + 1
             End If
             FilePut(Key_File, Mid(IdxData, datafd, Lendata), datafd)
             datafd = datafd + Lendata
