@@ -47,7 +47,7 @@ Partial Public Class NSFile
         Dim Bloque As String = ""
         Dim MemoFile As Integer = 0
         Dim KeysLen() As Integer
-        Dim NumCla As Integer
+        Dim NumCla As Integer = ClNum
 
         Dim NomArch As String
         Dim TRest As Integer
@@ -89,9 +89,13 @@ Partial Public Class NSFile
                 On Error Resume Next
                 Lock(FI)
                 If Err.Number Then
-                    Err.Raise(Err.Number, , "No se puede Rebuild si el archivo está en uso por otro usuario")
+                    ' Resume Next would skip the Raise too, so it is turned off, which clears Err.
+                    Dim LockErr As Integer = Err.Number
+                    On Error GoTo 0
+                    Err.Raise(LockErr, , "No se puede Rebuild si el archivo está en uso por otro usuario")
                     Exit Function
                 End If
+                On Error GoTo erro_creando
                 ComunAnt = Comun
                 ' The rebuilt data is later taken from File_Name & "ZZ.NSd", so any stale ZZ file
                 ' is deleted first. Comun must go back to ComunAnt once the copy is done.
@@ -251,7 +255,8 @@ Partial Public Class NSFile
         'Recreando el archivo de claves
         ReDim KeysLen(ClNum)
         ' KeysLen(i) is the sum of the part lengths, for example parts of 6 and 4 give 10. The
-        ' first index whose total is 0 ends the list, and NumCla counts the indexes before it.
+        ' first index whose total is 0 ends the list, and NumCla counts the indexes before it
+        ' (all ClNum when none is 0).
         For i = 1 To ClNum
             KeysLen(i) = 0
             For j = 1 To CMCLAVEN(i)
@@ -315,8 +320,8 @@ Partial Public Class NSFile
 
             FileClose(FiMem)
             FileClose(MemoFile)
-            Kill(Direc & File_Name & ComunAnt & ".NSw")
-            Rename(Direc & File_Name & ComunAnt & ".zzz", Direc & File_Name & ComunAnt & ".NSW")
+            Kill(Direc & File_Name & Comun & ".NSw")
+            Rename(Direc & File_Name & Comun & ".zzz", Direc & File_Name & Comun & ".NSW")
         End If
         Rebuild = Erro
         FileClose()
@@ -584,9 +589,12 @@ erro_creando:
                 Lock(FI)
 
                 If Err.Number Then
-                    Err.Raise(Err.Number, , "No se puede Rebuild si el archivo está en uso por otro usuario")
+                    Dim LockErr As Integer = Err.Number
+                    On Error GoTo 0
+                    Err.Raise(LockErr, , "No se puede Rebuild si el archivo está en uso por otro usuario")
                     Exit Function
                 End If
+                On Error GoTo ErrorDeRebuild
 
                 ComunAnt = Comun
                 Comun = "ZZ"
@@ -760,8 +768,8 @@ erro_creando:
 
             FileClose(FiMem)
             FileClose(MemoFile)
-            Kill(Direc & File_Name & ComunAnt & ".NSw")
-            Rename(Direc & File_Name & ComunAnt & ".zzz", Direc & File_Name & ComunAnt & ".NSW")
+            Kill(Direc & File_Name & Comun & ".NSw")
+            Rename(Direc & File_Name & Comun & ".zzz", Direc & File_Name & Comun & ".NSW")
         End If
 
         RebuildOld = Erro
