@@ -26,7 +26,7 @@ Partial Public Class NSFile
                                 Fech = VB.Right(fh, 2) & VB.Mid$(fh, 4, 2) & _
                                        VB.Mid$(fh, 1, 2)
                             Case "20"
-                                Fech = VB.Chr(VB.Asc(VB.Mid$(fh, 9, 1)) + 17) & VB.Mid$(fh, ClNum, 1) &
+                                Fech = VB.Chr(VB.Asc(VB.Mid$(fh, 9, 1)) + 17) & VB.Mid$(fh, 10, 1) &
                                        VB.Mid$(fh, 4, 2) & VB.Mid$(fh, 1, 2)
                         End Select
                     Case 9
@@ -42,7 +42,7 @@ Partial Public Class NSFile
                     Case 6
                         ' Codes above &H40 are letters, so a stored year of "C3" takes this branch
                         ' and digit years take the other.
-                        If Asc(VB.Left$(fh, 1)) > FOF_ALLOWUNDO Then
+                        If Asc(VB.Left$(fh, 1)) > 64 Then
                             Fech = VB.Right(fh, 2) & "/" & VB.Mid$(fh, 3, 2) & "/20" &
                                    VB.Chr(CInt(VB.Asc(VB.Left$(fh, 1))) - 17) &
                                    VB.Mid$(fh, 2, 1)
@@ -75,7 +75,7 @@ Partial Public Class NSFile
                     Case 7
                         Fech = VB.Right(fh, 2) & VB.Mid$(fh, 3, 2) & "0" & VB.Left$(fh, 1)
                     Case 6
-                        If Asc(VB.Left$(fh, 1)) > FOF_ALLOWUNDO Then
+                        If Asc(VB.Left$(fh, 1)) > 64 Then
                             Fech = VB.Right(fh, 2) & "/" & VB.Mid$(fh, 3, 2) & "/20" &
                                    VB.Chr(CInt(VB.Asc(VB.Left$(fh, 1))) - 17) &
                                    VB.Mid$(fh, 2, 1)
@@ -119,7 +119,7 @@ Partial Public Class NSFile
                         If VB.Asc(fh) = 0 Then
                             CFECHA = VB.Space(8)
                         Else
-                            If VB.Asc(VB.Left$(fh, 1)) > FOF_ALLOWUNDO Then
+                            If VB.Asc(VB.Left$(fh, 1)) > 64 Then
                                 CFECHA = VB.Right(fh, 2) & "/" & VB.Mid$(fh, 3, 2) & "/" &
                                          VB.Chr(CInt(VB.Asc(VB.Left$(fh, 1))) - 17) &
                                          VB.Mid$(fh, 2, 1)
@@ -155,7 +155,7 @@ Partial Public Class NSFile
                             ' This branch shows an unwritten date as zeros, not blanks.
                             CFECHA = "00/00/00"
                         Else
-                            If VB.Asc(VB.Left$(fh, 1)) > FOF_ALLOWUNDO Then
+                            If VB.Asc(VB.Left$(fh, 1)) > 64 Then
                                 ' Reverses the letter shift: "C31225" becomes "25/12/23".
                                 CFECHA = VB.Right(fh, 2) & "/" & VB.Mid$(fh, 3, 2) & "/" & _
                                          VB.Chr(CInt(VB.Asc(VB.Left$(fh, 1))) - 17) & VB.Mid$(fh, 2, 1)

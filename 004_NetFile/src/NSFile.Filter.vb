@@ -423,7 +423,7 @@ L1:
             Else
                 'Estableciendo variables internas de uso del lenguaje del punto de control
                 Me.NREG = 0
-                Me.Erro = FOF_NOCONFIRMATION
+                Me.Erro = 16
             End If
             Absolute = False
         End If

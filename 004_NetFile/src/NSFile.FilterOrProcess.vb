@@ -280,9 +280,9 @@ Partial Public Class NSFile
                     ' This search will return the recno of the
                     ' ContainerFile For >= match
                     Fabsp()
-                    ' When Fabsp reports FOF_NOCONFIRMATION the key is empty, so there is nothing to
+                    ' When Fabsp reports 16 the key is empty, so there is nothing to
                     ' walk and NNregs is returned as it is.
-                    If Erro = FOF_NOCONFIRMATION Then Return NNregs
+                    If Erro = 16 Then Return NNregs
                     ' Any result other than 15 is reset to 0, so the forward walk runs even when
                     ' the seek was inexact.
                     If Erro <> 15 Then Erro = 0

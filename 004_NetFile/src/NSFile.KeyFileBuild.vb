@@ -550,10 +550,10 @@ L4:
             remove_key(i, bottom_node)
         Next
 
-        ' After the removals, ErroIdx equal to FOF_NOCONFIRMATION rebuilds the file empty: headers
+        ' After the removals, ErroIdx equal to 16 rebuilds the file empty: headers
         ' kept with counters zeroed, file truncated, and one zeroed page per index written back at
         ' the first_page positions CREATE_INDEX set.
-        If ErroIdx = FOF_NOCONFIRMATION Then
+        If ErroIdx = 16 Then
 
             GetKeyDataMh(Key_File, 1, mh)
 

@@ -264,7 +264,7 @@ ErrHand:
             ' An empty page means an empty index. Code 16 is returned through ErroXX with record
             ' 0.
             If node_records(ii) = 0 Then
-                ErroIdx = FOF_NOCONFIRMATION
+                ErroIdx = 16
                 get_first = 0
                 Exit Do
             End If
@@ -296,7 +296,7 @@ ErrHand:
             ' at 4 + 14 * 4 + 10 = 70.
             node_pointer(ii) = CVI(Mid(page_data(ii), 2, 2)) - 1
             If node_records(ii) = 0 Then
-                ErroIdx = FOF_NOCONFIRMATION
+                ErroIdx = 16
                 get_LAST = 0
                 Exit Do
             End If

@@ -24,7 +24,7 @@ Partial Public Class NSFile
         goes_down = CVI(Mid(page_data(Pcounter), 2, 2))     'Page's record counter
         ' An empty root means an empty index, and 0 is returned without recording a position.
         If goes_down = 0 And Pcounter = 0 Then
-            ErroIdx = FOF_NOCONFIRMATION
+            ErroIdx = 16
             Exit Function
         End If
         low_record = 0
@@ -118,7 +118,7 @@ Partial Public Class NSFile
             If Asc(page_data(PageCount)) = 0 Then
                 goes_down = CVI(Mid(page_data(PageCount), 2, 2))
                 If goes_down = 0 Then
-                    ErroIdx = FOF_NOCONFIRMATION
+                    ErroIdx = 16
                     Exit Do
                 End If
                 low_record = 0
@@ -326,7 +326,7 @@ Partial Public Class NSFile
                 TT = CVI(Mid(page_data(Ptr), 2, 2)) 'Extract no. of records on the page in temporary variable
                 If TT = 0 Then
                     'page counter value=0
-                    ErroIdx = FOF_NOCONFIRMATION
+                    ErroIdx = 16
                     Exit Do
                 End If
 
@@ -443,7 +443,7 @@ Partial Public Class NSFile
         If ErroIdx = 0 Then   'uses get previous function to check if a prvious record exists
             search_previous_before = GET_previous()
         Else
-            If ErroIdx = FOF_NOCONFIRMATION Then
+            If ErroIdx = 16 Then
             Else
                 ErroIdx = 0
             End If

@@ -368,7 +368,7 @@ Partial Public Class NSFile
     End Sub
 
     ''' <summary>
-    ''' Reads two digit characters as a number in base ClNum. A character below "0", such as a
+    ''' Reads two digit characters as a number in base 10. A character below "0", such as a
     ''' space, counts as absent: "12" gives 12, " 7" gives 7, "5 " gives 5 and "  " gives 0.
     ''' </summary>
     Private Function CAS(ByRef B As String) As Integer
@@ -384,7 +384,7 @@ Partial Public Class NSFile
             If Units < 0 Then
                 Return Tens
             Else
-                Return Tens * ClNum + Units
+                Return Tens * 10 + Units
             End If
         End If
     End Function

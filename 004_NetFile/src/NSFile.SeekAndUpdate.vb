@@ -17,7 +17,7 @@ Partial Public Class NSFile
         Dim fecha As DateTime
         For i = 0 To UBound(KeyValues)
             If IsDate(KeyValues(i)) Then
-                If Len(KeyValues(i)) = ClNum Then
+                If Len(KeyValues(i)) = 10 Then
                     keys = keys & LFECHA(KeyValues(i))
                 ElseIf Len(KeyValues(i)) = 8 Then
                     keys = keys & CFECHA(KeyValues(i))
