@@ -406,7 +406,7 @@ L1:
             StartPos = Math.Min(StartPos, DobleVar2.Count)
             DobleVar2 = DobleVar2.GetRange(StartPos, Math.Min(MaxRecords, DobleVar2.Count - StartPos))
             Dim intvar As Long
-            Dim t1 As VariantType
+            Dim t1 As Object
             intvar = 0
             'Estableciendo el vector que almacenara las posiciones
             ReDim Me.Nregs(DobleVar2.Count)
@@ -715,7 +715,7 @@ Verif:
         Dim t1 As Long
         Dim tempvar As Long
         Dim ZST2() As Long
-        Dim tmpvariant As VariantType
+        Dim tmpvariant As Object
 
         'Ordenar Nregs2
         ReDim ZST2(0 To Nregs2.Count)
