@@ -10,7 +10,7 @@ End Module
 
 ' Field type codes, as stored in the table definition (see the widths in file()).
 Enum Tipus
-    tgString = 1
+    tgShort = 1
     tgSingle = 2
     tgDouble = 3
     tgInteger = 4
@@ -22,11 +22,11 @@ End Enum
 
 ' Condition codes of FilterGetCondition.
 Enum SignoFiltre
-    tgMajor = 1
-    tgMenor = 2
+    tgMajorIgual = 1
+    tgMenorIgual = 2
     tgIgual = 3
-    tgMajorIgual = 4
-    tgMenorIgual = 5
+    tgMajor = 4
+    tgMenor = 5
     tgLike = 6
     tgNoCoincide = 7
 End Enum

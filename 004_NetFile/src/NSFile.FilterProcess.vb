@@ -183,7 +183,7 @@ ECLA:
         ' EQS is converted once to the type D(Operador) names. A value that will not convert
         ' throws here, before any record is read.
         Select Case D(Operador)
-            Case Tipus.tgString
+            Case Tipus.tgShort
                 MinS = EQS
             Case Tipus.tgSingle, Tipus.tgCurrency
                 MinE = EQS
@@ -194,12 +194,12 @@ ECLA:
         End Select
 
         Select Case Signe
-            Case SignoFiltre.tgMajor
+            Case SignoFiltre.tgMajorIgual
                 For Each MFi In NNregs
                     NNreg = MFi
                     A = False
                     Select Case D(Operador)
-                        Case Tipus.tgString
+                        Case Tipus.tgShort
                             If GetShort(NNreg, Operador) >= MinS Then A = True
                         Case Tipus.tgSingle, Tipus.tgCurrency
                             If GetSingle(NNreg, Operador) >= MinE Then A = True
@@ -218,12 +218,12 @@ ECLA:
                         End If
                     End If
                 Next
-            Case SignoFiltre.tgMenor
+            Case SignoFiltre.tgMenorIgual
                 For Each MFi In NNregs
                     NNreg = MFi
                     A = False
                     Select Case D(Operador)
-                        Case Tipus.tgString
+                        Case Tipus.tgShort
                             If GetShort(NNreg, Operador) <= MinS Then A = True
                         Case Tipus.tgInteger
                             If GetInteger(NNreg, Operador) <= MinL Then A = True
@@ -247,7 +247,7 @@ ECLA:
                     NNreg = MFi
                     A = False
                     Select Case D(Operador)
-                        Case Tipus.tgString
+                        Case Tipus.tgShort
                             If GetShort(NNreg, Operador) = MinS Then A = True
                         Case Tipus.tgInteger
                             If GetInteger(NNreg, Operador) = MinL Then A = True
@@ -266,12 +266,12 @@ ECLA:
                         End If
                     End If
                 Next
-            Case SignoFiltre.tgMajorIgual
+            Case SignoFiltre.tgMajor
                 For Each MFi In NNregs
                     NNreg = MFi
                     A = False
                     Select Case D(Operador)
-                        Case Tipus.tgString
+                        Case Tipus.tgShort
                             If GetShort(NNreg, Operador) > MinS Then A = True
                         Case Tipus.tgInteger
                             If GetInteger(NNreg, Operador) > MinL Then A = True
@@ -290,12 +290,12 @@ ECLA:
                         End If
                     End If
                 Next
-            Case SignoFiltre.tgMenorIgual
+            Case SignoFiltre.tgMenor
                 For Each MFi In NNregs
                     NNreg = MFi
                     A = False
                     Select Case D(Operador)
-                        Case Tipus.tgString
+                        Case Tipus.tgShort
                             If GetShort(NNreg, Operador) < MinS Then A = True
                         Case Tipus.tgInteger
                             If GetInteger(NNreg, Operador) < MinL Then A = True
@@ -320,7 +320,7 @@ ECLA:
                     NNreg = MFi
                     A = False
                     Select Case D(Operador)
-                        Case Tipus.tgString
+                        Case Tipus.tgShort
                             If GetShort(NNreg, Operador) Like EQS Then A = True
                         Case Tipus.tgInteger
                             If GetInteger(NNreg, Operador) Like EQS Then A = True
@@ -346,7 +346,7 @@ ECLA:
                     NNreg = MFi
                     A = True
                     Select Case D(Operador)
-                        Case Tipus.tgString
+                        Case Tipus.tgShort
                             If GetShort(NNreg, Operador) = EQS Then A = False
                         Case Tipus.tgInteger
                             If GetInteger(NNreg, Operador) = EQS Then A = False
