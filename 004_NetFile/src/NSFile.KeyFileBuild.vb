@@ -245,7 +245,7 @@ Partial Public Class NSFile
 
         End If
 
-        CREATE_INDEX(finum, filepath, num_klcs, MaxFdRc)
+        create_index(finum, filepath, num_klcs, MaxFdRc)
 
         '-----------------------------
         'posición de cada campo de la llave dentro del registro
@@ -377,7 +377,7 @@ L4:
     ''' page per index. Index i's first page starts at FirstPagePos + (i-1)*PageSize, e.g. index 3
     ''' at FirstPagePos+2048.
     ''' </summary>
-    Private Sub CREATE_INDEX(ByRef finum As Integer, ByRef FiName As String, ByRef NUMINDEX As Integer, ByRef idx_size() As Integer)
+    Private Sub create_index(ByRef finum As Integer, ByRef FiName As String, ByRef NUMINDEX As Integer, ByRef idx_size() As Integer)
         Dim i As Integer
         Dim FirstPagePos As Integer
 
@@ -450,10 +450,10 @@ L4:
     End Sub
 
     ''' <summary>
-    ''' Same layout as CREATE_INDEX, but the file is always opened on disk and nreg_counter starts
+    ''' Same layout as create_index, but the file is always opened on disk and nreg_counter starts
     ''' at NumRecs.
     ''' </summary>
-    Private Sub CREATE_INDEX2(ByVal FiName As String, ByVal NumIndex As Integer, ByVal idx_size() As Integer, ByVal NumRecs As Integer)
+    Private Sub create_index2(ByVal FiName As String, ByVal NumIndex As Integer, ByVal idx_size() As Integer, ByVal NumRecs As Integer)
         Dim i As Integer
         Dim FirstPagePos As Integer
 
@@ -529,7 +529,7 @@ L4:
         For i = 1 To UBound(Keys)
             ' This pass only checks, and ErroIdx must be 0 on entry. If any index lacks the key
             ' for RecNo, nothing is removed and ErroIdx stays 6.
-            res = search_EXACT_KEY(i, Keys(i), RecNo)
+            res = search_exact_key(i, Keys(i), RecNo)
 
             If ErroIdx <> 0 Then
                 ErroIdx = 6
@@ -546,16 +546,16 @@ L4:
         If ErroIdx = 6 Then Exit Sub
 
         For i = 1 To UBound(Keys)
-            res = search_EXACT_KEY(i, Keys(i), RecNo)
+            res = search_exact_key(i, Keys(i), RecNo)
             remove_key(i, bottom_node)
         Next
 
         ' After the removals, ErroIdx equal to 16 rebuilds the file empty: headers
         ' kept with counters zeroed, file truncated, and one zeroed page per index written back at
-        ' the first_page positions CREATE_INDEX set.
+        ' the first_page positions create_index set.
         If ErroIdx = 16 Then
 
-            GetKeyDataMh(Key_File, 1, mh)
+            GetKeyDataMH(Key_File, 1, mh)
 
             'Actualizar los contadores antes de salir
             mh.nreg_counter = 0 'la actualización está en UpdNoReg()

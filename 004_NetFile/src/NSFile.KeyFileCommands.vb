@@ -161,7 +161,7 @@ Partial Public Class NSFile
                 ending_column = InStr((initial_column + 1), TextXX, separatore) + 1
                 INIZIO = VAL(Mid(TextXX, initial_column))
                 FINE = VAL(Mid(TextXX, ending_column))
-                NregXX = get_LAST(INIZIO)
+                NregXX = get_last(INIZIO)
 
             Case 79   ' OPEN DD
                 tok = Split(TextXX, separatore)
@@ -173,7 +173,7 @@ Partial Public Class NSFile
                 Call open_index(name, tok(3))
             Case 80   ' P prior
                 FINE = VAL(Mid(TextXX, 3))
-                NregXX = GET_previous()
+                NregXX = get_previous()
             Case 82   ' R replace key
                 initial_column = InStr(TextXX, separatore) + 1
                 ending_column = InStr((initial_column + 1), TextXX, separatore) + 1
@@ -246,7 +246,7 @@ ErrHand:
 
     ''' <summary>
     ''' Descends from the root page, always taking entry 0. KeyOffsets keeps the page offset of each
-    ''' level and node_pointer keeps the entry used there. get_next and GET_previous walk from this
+    ''' level and node_pointer keeps the entry used there. get_next and get_previous walk from this
     ''' path. Byte 1 of a page is 0 on a leaf, and bytes 2-3 hold the entry count.
     ''' </summary>
     Private Function get_first(ByRef idxnum As Integer) As Integer
@@ -270,7 +270,7 @@ ErrHand:
             End If
             If Asc(page_data(ii)) = 0 Then
                 get_first = CVL(Mid(page_data(ii), 4 + KEY_SIZE, 4))
-                ' Remembers the leaf level so get_next and GET_previous know where to move.
+                ' Remembers the leaf level so get_next and get_previous know where to move.
                 bottom_node = ii
                 Exit Do
             Else
@@ -280,7 +280,7 @@ ErrHand:
 
         Loop
     End Function
-    Private Function get_LAST(ByRef idxnum As Integer) As Integer
+    Private Function get_last(ByRef idxnum As Integer) As Integer
 
         KeyOffsets(0) = index_offset(idxnum)
 
@@ -297,11 +297,11 @@ ErrHand:
             node_pointer(ii) = CVI(Mid(page_data(ii), 2, 2)) - 1
             If node_records(ii) = 0 Then
                 ErroIdx = 16
-                get_LAST = 0
+                get_last = 0
                 Exit Do
             End If
             If Asc(page_data(ii)) = 0 Then
-                get_LAST = CVL(Mid(page_data(ii), 4 + (actual_key_offset * (CVI(Mid(page_data(ii), 2, 2)) - 1)) + KEY_SIZE, 4))
+                get_last = CVL(Mid(page_data(ii), 4 + (actual_key_offset * (CVI(Mid(page_data(ii), 2, 2)) - 1)) + KEY_SIZE, 4))
                 bottom_node = ii
                 Exit Do
             Else
@@ -328,7 +328,7 @@ ErrHand:
             ' The leaf is exhausted, so climb to the parent. ErroIdx 15 means no level above had a
             ' further entry. The leaf page is then left unchanged and the last record is returned
             ' again.
-            GET_NEXT_PAGE(boh - 1)
+            get_next_page(boh - 1)
             If ErroIdx = 15 Then
                 node_pointer(boh) = enres - 1
                 If node_pointer(boh) < 0 Then node_pointer(boh) = 0
@@ -346,7 +346,7 @@ ErrHand:
         Dim nv As Integer, npage As Integer, np As Integer, r As Integer, ro As Integer
 
 
-        Call GetKeyDataMh(Key_File, 1, mh)
+        Call GetKeyDataMH(Key_File, 1, mh)
 
         ' Record numbers freed by deletes are reused before new ones, unless funct is 63. They are
         ' kept in a chain of pages holding 255 numbers of 4 bytes each, with the next page's
@@ -409,7 +409,7 @@ ByteCeETroppi:
         Resume put_on_file
     End Function
     '-----------------------------------------------------------------------------
-    Private Sub GET_NEXT_PAGE(ByRef Pcounter As Integer)
+    Private Sub get_next_page(ByRef Pcounter As Integer)
         If Pcounter < 0 Then
             ErroIdx = 15
             Exit Sub
@@ -421,7 +421,7 @@ ByteCeETroppi:
         If node_pointer(Pcounter) < enres Then
 
         Else
-            GET_NEXT_PAGE(Pcounter - 1)
+            get_next_page(Pcounter - 1)
             ' At the end of the index, the pointer is pinned to the last entry and the lower
             ' levels are not reloaded, so the path stays on the last leaf.
             If ErroIdx = 15 Then
@@ -435,14 +435,14 @@ ByteCeETroppi:
         Call GetKeyData(Key_File, KeyOffsets(Pcounter + 1), Pcounter + 1)
         node_pointer(Pcounter + 1) = 0
     End Sub
-    Private Function GET_previous() As Integer
+    Private Function get_previous() As Integer
         ErroIdx = 0
 
         Dim boh As Integer
         boh = bottom_node
         node_pointer(boh) = node_pointer(boh) - 1
         If node_pointer(boh) < 0 Then
-            GET_previous_PAGE((boh - 1))
+            get_previous_page((boh - 1))
             If ErroIdx = 13 Then
                 node_pointer(boh) = 0
             Else
@@ -451,12 +451,12 @@ ByteCeETroppi:
         Else
         End If
 
-        GET_previous = CVL(Mid(page_data(boh), 4 + node_pointer(boh) * (KEY_SIZE + 4) + KEY_SIZE, 4))
+        get_previous = CVL(Mid(page_data(boh), 4 + node_pointer(boh) * (KEY_SIZE + 4) + KEY_SIZE, 4))
 
 
     End Function
     '-----------------------------------------------------------------------------
-    Private Sub GET_previous_PAGE(ByRef Pcounter As Integer)
+    Private Sub get_previous_page(ByRef Pcounter As Integer)
         If Pcounter < 0 Then
             ErroIdx = 13
             Exit Sub
@@ -466,7 +466,7 @@ ByteCeETroppi:
         node_pointer(Pcounter) = node_pointer(Pcounter) - 1
         If node_pointer(Pcounter) < 0 Then
 
-            GET_previous_PAGE((Pcounter - 1))
+            get_previous_page((Pcounter - 1))
             If ErroIdx = 13 Then
                 node_pointer(Pcounter) = 0
                 Exit Sub
@@ -501,7 +501,7 @@ ghost:
             Resume
         End If
     End Sub
-    Private Sub GetKeyDataMh(ByRef xKeyFile As Integer, ByRef xKeyOffset As Integer, ByRef xPData As main_header)
+    Private Sub GetKeyDataMH(ByRef xKeyFile As Integer, ByRef xKeyOffset As Integer, ByRef xPData As main_header)
         Dim throw_err As Integer
 
         If Not InMemory Then
@@ -580,7 +580,7 @@ ghost:
         Do While 1
             Call GetKeyData(Key_File, KeyOffsets(ii), ii)
             ' At a leaf the key is inserted. Otherwise the path continues down through the child
-            ' chosen by INSERT_findpath.
+            ' chosen by insert_findpath.
             If Asc(page_data(ii)) = 0 Then
                 er = InsertKey(Key_File, ii, MAX_IDXS_PER_PAGE(Key), actual_key_offset, KeyOffsets(ii), dato, NNreg)
                 ' A False result from InsertKey sends this level to new_page.
@@ -588,7 +588,7 @@ ghost:
                 Exit Do
             Else
 ' ricerca del pointer per la pagina subordinata
-                KeyOffsets(ii + 1) = INSERT_findpath(ii, dato, actual_key_offset)
+                KeyOffsets(ii + 1) = insert_findpath(ii, dato, actual_key_offset)
 ' e si continua sulla pagina subordinata
                 ii = ii + 1
             End If

@@ -7,7 +7,7 @@ Partial Public Class NSFile
 
 #End Region
 
-    Private Function INSERT_findpath(ByRef Pcounter As Integer, ByRef dato As String, ByRef Data_Key_Lgth As Integer) As Integer
+    Private Function insert_findpath(ByRef Pcounter As Integer, ByRef dato As String, ByRef Data_Key_Lgth As Integer) As Integer
 
         Dim NReg As Integer
         Dim temp_nrecords, lower, pivot, upper As Integer
@@ -73,7 +73,7 @@ Partial Public Class NSFile
         ' node_pointer punta al punto di branch
         node_pointer(Pcounter) = x
 
-        INSERT_findpath = NReg
+        insert_findpath = NReg
     End Function
 
     Private Sub insert_keys(ByRef Keys() As String)
@@ -97,7 +97,7 @@ Partial Public Class NSFile
         Dim Pcounter, MaxRecs, NumRecs, NRecs, DKL As Integer
         Dim RecNo As Integer
 
-        RecNo = search_EXACT_KEY(Key, dato, nreg1)
+        RecNo = search_exact_key(Key, dato, nreg1)
 
         ErroIdx = 0
         'bottom_node contiene la pagina corrente
@@ -246,7 +246,7 @@ Partial Public Class NSFile
                                 pivot = pivot - 1
 
                                 ' When the scan runs past the start of the page, the previous
-                                ' entry is read through GET_previous. If that entry holds a
+                                ' entry is read through get_previous. If that entry holds a
                                 ' different key, get_next steps back and the new key goes at
                                 ' position 0.
                                 If pivot < 0 Then 'nessuna corrispondenza parte il bottom record
@@ -254,7 +254,7 @@ Partial Public Class NSFile
                                     node_pointer(Pcounter) = 0 '  ricostruisce node pointer
                                     bottom_node = Pcounter ' setta puntatore per la ricerca
 
-                                    NReg = GET_previous()
+                                    NReg = get_previous()
 
                                     NumRecs = CVI(Mid(page_data(Pcounter), 2, 2))
                                     If Dato <> Mid(page_data(Pcounter), 4 + Data_Key_Lgth * node_pointer(Pcounter), KEY_SIZE) Then
@@ -492,7 +492,7 @@ Partial Public Class NSFile
 
         offset = 1
 
-        Call GetKeyDataMh(Key_File, offset, mh)
+        Call GetKeyDataMH(Key_File, offset, mh)
         offset = offset + Len(mh)
 
 
@@ -583,7 +583,7 @@ Partial Public Class NSFile
         ErroIdx = 0
 
         Dim nreg1 As Integer
-        nreg1 = search_EXACT_KEY(Key, oldkey, RecNo)
+        nreg1 = search_exact_key(Key, oldkey, RecNo)
 
         ' A record-number mismatch means the old key was not found for this record, and nothing is
         ' changed.
@@ -607,7 +607,7 @@ Partial Public Class NSFile
         Dim xpack_index As Boolean
         Dim Last_Pointer As Integer
 
-        GetKeyDataMh(Key_File, 1, mh)
+        GetKeyDataMH(Key_File, 1, mh)
         L = 255
         ' Each deleted-list page holds 255 four-byte numbers, followed by a link to the next page.
         ' Example: with a counter of 300, one link is followed, and the number goes in slot 300
@@ -658,7 +658,7 @@ Partial Public Class NSFile
         End If
     End Sub
 
-    Private Function search_EXACT_KEY(ByRef Key As Integer, ByRef dato As String, ByRef RecNo As Long) As Integer
+    Private Function search_exact_key(ByRef Key As Integer, ByRef dato As String, ByRef RecNo As Long) As Integer
         Dim temp As Integer
         Dim PageCounter, RecordNumber As Integer
         Dim flag As Boolean
@@ -668,8 +668,8 @@ Partial Public Class NSFile
         temp = search_key(Key, dato)
 
         ' On any search error, the result of search_key is returned unchanged.
-        If ErroIdx Then search_EXACT_KEY = temp : Exit Function
-        If RecNo = temp Then search_EXACT_KEY = temp : Exit Function
+        If ErroIdx Then search_exact_key = temp : Exit Function
+        If RecNo = temp Then search_exact_key = temp : Exit Function
         If temp = RecNo Then flag = True
 
         If flag = False Then
@@ -682,17 +682,17 @@ Partial Public Class NSFile
 
                 If Mid(page_data(PageCounter), 4 + (node_pointer(PageCounter) * (KEY_SIZE + 4)), KEY_SIZE) <> dato Then
                     ErroIdx = 12 'kret = NEXT_INDEX_KEY_NO_MATCH
-                    search_EXACT_KEY = get_previous()
+                    search_exact_key = get_previous()
                     Exit Function
                 ElseIf temp = RecNo Then
                     flag = True
                     Exit Do
                 ElseIf ErroIdx = 15 Then
-                    search_EXACT_KEY = temp
+                    search_exact_key = temp
                     Exit Function
                 ElseIf temp > RecNo Then
                     ErroIdx = 12 'kret = NEXT_INDEX_KEY_NO_MATCH
-                    search_EXACT_KEY = get_previous()
+                    search_exact_key = get_previous()
                     Exit Function
                 End If
             Loop
@@ -700,6 +700,6 @@ Partial Public Class NSFile
 
         RecordNumber = RecNo
 
-        If flag = True Then search_EXACT_KEY = RecordNumber
+        If flag = True Then search_exact_key = RecordNumber
     End Function
 End Class

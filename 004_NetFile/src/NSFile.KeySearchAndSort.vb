@@ -9,7 +9,7 @@ Imports Microsoft.VisualBasic.Compatibility
 
 Partial Public Class NSFile
 
-    Private Function SEARCH_findpath(ByRef Pcounter As Integer, ByRef dato As String, ByRef Data_Key_Lgth As Integer) As Integer
+    Private Function search_findpath(ByRef Pcounter As Integer, ByRef dato As String, ByRef Data_Key_Lgth As Integer) As Integer
 
         Dim goes_down As Integer
         Dim targetrecord As Integer
@@ -81,10 +81,10 @@ Partial Public Class NSFile
         ' 28.
         data_next_record = CVL(Mid(page_data(Pcounter), 4 + (Data_Key_Lgth * targetrecord) + KEY_SIZE, 4))
 
-        SEARCH_findpath = data_next_record
+        search_findpath = data_next_record
         node_records(Pcounter) = CVI(Mid(page_data(Pcounter), 2, 2))
         node_pointer(Pcounter) = targetrecord
-        Return SEARCH_findpath
+        Return search_findpath
 
     End Function
 
@@ -256,7 +256,7 @@ Partial Public Class NSFile
                 Exit Do
             End If
 
-            lp_offset = SEARCH_findpath(PageCount, dato, Record_OFS)
+            lp_offset = search_findpath(PageCount, dato, Record_OFS)
             PageCount = PageCount + 1
         Loop
 
@@ -403,7 +403,7 @@ Partial Public Class NSFile
 
             ' The descent continues only while ErroIdx is 0. A nonzero code ends the loop at the
             ' current level.
-            KeyOffsets(Ptr + 1) = SEARCH_findpath(Ptr, dato, KS)
+            KeyOffsets(Ptr + 1) = search_findpath(Ptr, dato, KS)
 
         Loop Until ErroIdx
 
@@ -419,7 +419,7 @@ Partial Public Class NSFile
 
     Private Function search_next_after(ByRef Key As Integer, ByRef dato As String, ByRef RecNo As Integer) As Integer
 
-        search_next_after = search_EXACT_KEY(Key, dato, RecNo)
+        search_next_after = search_exact_key(Key, dato, RecNo)
 
         'Gets the first match that is "equal to" the key. Then calls get_next
         If (ErroIdx = 0) And (search_next_after > RecNo) Then
@@ -436,12 +436,12 @@ Partial Public Class NSFile
     Private Function search_previous_before(ByRef Key As Integer, ByRef dato As String, ByRef RecNo As Integer) As Integer
 
         'Gets the first match that is "equal to" the key. Then calls get_previous
-        search_previous_before = search_EXACT_KEY(Key, dato, RecNo)
+        search_previous_before = search_exact_key(Key, dato, RecNo)
 
         ' Only an exact match steps back. An empty-index code is kept, while other misses are
         ' cleared and the search result is returned unchanged.
         If ErroIdx = 0 Then   'uses get previous function to check if a prvious record exists
-            search_previous_before = GET_previous()
+            search_previous_before = get_previous()
         Else
             If ErroIdx = 16 Then
             Else

@@ -270,7 +270,7 @@ Partial Public Class NSFile
 
         NomArch = Direc & File_Name & Comun & ".NSC"
         If Len(Dir(NomArch, FileAttribute.Normal)) Then Kill(NomArch)
-        Call CREATE_INDEX2(NomArch, NumCla, KeysLen, TotReg)
+        Call create_index2(NomArch, NumCla, KeysLen, TotReg)
 
         For Bee = 1 To NumCla
 
