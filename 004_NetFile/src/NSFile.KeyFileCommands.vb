@@ -10,7 +10,6 @@ Imports System
 
 
 
-Imports GetSetting = Microsoft.VisualBasic.Interaction
 Imports VB6 = Microsoft.VisualBasic.Compatibility
 Partial Public Class NSFile
 	
