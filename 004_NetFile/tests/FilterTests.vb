@@ -1,7 +1,4 @@
-Imports NetFile
-Imports Xunit
-
-' N5 filter, N6 seek and N7 sort, through NSFile as a caller uses them.
+' Filter, seek and sort, through NSFile as a caller uses them.
 Public Class FilterTests
     ' Four articles: key 1 codigo, key 2 grupo + codigo, key 3 grupo, key 4 fecha; the rest is
     ' unindexed, with lower-case text and a two-letter pais last in the record.

@@ -1,6 +1,4 @@
-Imports Xunit
-
-' N1 and N2: open and describe a table, read and move through it.
+' Open and describe a table, read and move through it.
 Public Class ReadTests
     Private ReadOnly Dir As String = NewFolder()
 

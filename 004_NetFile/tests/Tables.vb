@@ -1,6 +1,3 @@
-Imports System.Globalization
-Imports System.Threading
-
 ' Makes table definitions for the tests in the slot layout that NSFile's file() reads: a
 ' 4000-byte header of 33-byte slots; slot 0 holds the field count and the description, slot N
 ' field N (length, type, name, field number), then one "I" slot per key part.

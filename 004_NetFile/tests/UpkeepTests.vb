@@ -1,7 +1,4 @@
-Imports Xunit
-Imports NetFile
-
-' N8 upkeep through NSFile as a caller uses it: Rebuild, RebuildOld, ReIndex, LockFile, KillDB.
+' Upkeep through NSFile as a caller uses it: Rebuild, RebuildOld, ReIndex, LockFile, KillDB.
 Public Class UpkeepTests
     Private Const Live As String = "Ana|firma de Ana|12,34 Carlos|firma de Carlos|12,34 Diego||12,34"
 

@@ -1,8 +1,4 @@
-Imports System.Threading.Tasks
-Imports NetFile
-Imports Xunit
-
-' N3 and N4: AddNew, Edit, Update, AddToField and Delete, with the key file kept in step.
+' AddNew, Edit, Update, AddToField and Delete, with the key file kept in step.
 Public Class WriteTests
     ' One field of every type; key 1 is the document, key 2 the type and the document.
     Private Function Open(ByVal Folder As String, Optional ByVal NewTable As Boolean = True) As NSFile
