@@ -17,10 +17,10 @@ namespace Actualizar
     /// </summary>
     public partial class MainWindow : Window
     {
-        string _direC = "";
-        string _comuN = "";
-        string _direX = "";
-        string _namEM = "";
+        string _direc = "";
+        string _comun = "";
+        string _direx = "";
+        string _namem = "";
         string uriSetup = "https://downloads.example/assets/downloads/setup";
         string uriMejora = "https://downloads.example/assets/downloads/mejora.txt";
 
@@ -34,10 +34,8 @@ namespace Actualizar
         {
             //Recibiendo al inicio el Procedimiento
             var lk = new LKgUtil.LkGutil();
-            LKgUtil.LkGutil.Values values = new LKgUtil.LkGutil.Values();
-
-            values = lk.LocalizaEmpresa();
-            _direX = values.DirEX;
+            LKgUtil.LkGutil.Values values = lk.LocalizaEmpresa();
+            _direx = values.DirEX;
 
             lblMyVersion.Content = "Registro: " + values.Registro + ". Versión: " + values.Version;
 
@@ -56,28 +54,25 @@ namespace Actualizar
             {
                 List<String> fileList = new List<string>();
 
-                string[] files = Directory.GetFiles(_direX);
+                string[] files = Directory.GetFiles(_direx);
                 foreach (string p in files)
                 {
                     //Verificando archivos a concatenar para cerrar sus proceso
-                    string lcimp = p.ToLower();
-                    bool ln = false;
-                    if (lcimp.Contains(".exe"))
-                    { ln = true;
-                        if (lcimp.Contains("remote")) { ln = false; }
-                        if (lcimp.Contains("actualizar.exe")) { ln = false; }
+                    string nombre = p.ToLower();
+                    bool cerrar = false;
+                    if (nombre.Contains(".exe"))
+                    { cerrar = true;
+                        if (nombre.Contains("remote")) { cerrar = false; }
+                        if (nombre.Contains("actualizar.exe")) { cerrar = false; }
                     }
 
-                    if (ln)
+                    if (cerrar)
                     {
-                        String files1 = p;
-                        files1 = files1.Replace (_direX + "\\","").ToLower();
-                        fileList.Add(files1);
+                        fileList.Add(p.Replace (_direx + "\\","").ToLower());
                     }
                 }
 
-                Process[] processPDF = Process.GetProcesses();
-                foreach (Process item in processPDF)
+                foreach (Process item in Process.GetProcesses())
                 {
                     try
                     {
@@ -85,7 +80,7 @@ namespace Actualizar
                         {
                             String nameexe = item.MainModule.FileName.ToLower();
 
-                            if (nameexe == Path.Combine(_direX, s).ToLower())
+                            if (nameexe == Path.Combine(_direx, s).ToLower())
                             {
                                 item.Kill();
                                 item.WaitForExit();
@@ -159,18 +154,16 @@ namespace Actualizar
                 }
             }
 
-            clgriD.ItemsSource = dt.AsDataView();
+            clGrid.ItemsSource = dt.AsDataView();
 
 
         }
         async void DescargandoActualizacion()
         {
             String versionEXE = "";
-            String ejecutable = "";
             String localPath = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile) + "\\Downloads";
 
-            var gri = clgriD.SelectedItems;
-            foreach (DataRowView dr in gri)
+            foreach (DataRowView dr in clGrid.SelectedItems)
             {
                 versionEXE = dr.Row["descarga"].ToString();
             }
