@@ -26,7 +26,7 @@ namespace ActualizarZalterioLite
         public string CarpetaWebFTP = "downloadsDroid/";
         public string numeroRegistro = "";
         public string Desctipooperacion = "";
-        public string Folderldroid = "";
+        public string FolderDroid = "";
         public string nameUser = "FTP_USER";
         public string passUser = "FTP_PASSWORD";
         public string ficheroDown = "";
@@ -35,7 +35,7 @@ namespace ActualizarZalterioLite
         public string doc = "";
         public string comun = "";
         bool ftpPasiveMode = true;
-        bool tengoERROR = false;    // la intencón en cambiar la variable dentro de un disptacher
+        bool tengoError = false;    // la intencón en cambiar la variable dentro de un disptacher
 
 
 
@@ -56,11 +56,11 @@ namespace ActualizarZalterioLite
             NSGUTIL.Util CtlUti = new Util();
             string Direc = "";
             string Comun = "";
-            string emprg = "";
+            string Sucursal = "";
             string Login = "";
             short error = 0;
 
-            CtlUti.LocalizaEMpresa(ref error, ref Direc, ref emprg, ref Comun, ref Login);
+            CtlUti.LocalizaEMpresa(ref error, ref Direc, ref Sucursal, ref Comun, ref Login);
 
             // The ini name combines the company folder and code, e.g. code "01" gives
             // "<Direc>\ges00net01.ini".
@@ -100,9 +100,9 @@ namespace ActualizarZalterioLite
                         LbltipoProceso.Content = Desctipooperacion;
                         // A "%" in the argument becomes a space, e.g. "C:\Mis%Datos" gives "C:\Mis
                         // Datos\". The trailing backslash is needed because file names are
-                        // appended directly to Folderldroid.
+                        // appended directly to FolderDroid.
                         convertFolderDroid = textcommand[2].Replace("%", " ");
-                        Folderldroid = convertFolderDroid + "\\";
+                        FolderDroid = convertFolderDroid + "\\";
                         // The FTP work runs on the thread pool so the window stays responsive. The
                         // code after await resumes on the UI thread, where Close can be called.
                         await Task.Run(() => LeeListaFicherosFTP("Pedidos"));
@@ -113,7 +113,7 @@ namespace ActualizarZalterioLite
                         Desctipooperacion = "Almacén";
                         LbltipoProceso.Content = Desctipooperacion;
                         convertFolderDroid = textcommand[2].Replace("%", " ");
-                        Folderldroid = convertFolderDroid + "\\";
+                        FolderDroid = convertFolderDroid + "\\";
                         await Task.Run(() => LeeListaFicherosFTP("Inventarios"));
                         this.Close();
                         break;
@@ -135,12 +135,12 @@ namespace ActualizarZalterioLite
                         Desctipooperacion = "Cobros";
                         LbltipoProceso.Content = Desctipooperacion;
                         // With arguments "X" and "Y" the file is "PAGOS_X_Y.xml". Here
-                        // Folderldroid holds the full local file path, not a folder.
+                        // FolderDroid holds the full local file path, not a folder.
                         ficheroDown = "PAGOS_" + textcommand[2] + "_" + textcommand[3] + ".xml";
                         convertFolderDroid = textcommand[4].Replace("%", " ");
-                        Folderldroid = convertFolderDroid + "\\" + ficheroDown;
+                        FolderDroid = convertFolderDroid + "\\" + ficheroDown;
 
-                        if (!await Task.Run(() => DescargaFicheroFTP(WebFtp + CarpetaWebFTP + numeroRegistro + "/Pagos/" + ficheroDown, Folderldroid)))
+                        if (!await Task.Run(() => DescargaFicheroFTP(WebFtp + CarpetaWebFTP + numeroRegistro + "/Pagos/" + ficheroDown, FolderDroid)))
                         {
                             MessageBox.Show("Problema de sincronización con " + ficheroDown);
                         }
@@ -159,7 +159,7 @@ namespace ActualizarZalterioLite
                         GBapp.TipoDoc = textcommand[5].Substring(0, 1);
                         GBapp.NumeroDoc = textcommand[5].Substring(1);
 
-                        await Task.Run(() => CrearPDFconFIRMA());
+                        await Task.Run(() => CrearPDFconFirma());
 
                         this.Close();
                         break;
@@ -205,10 +205,10 @@ namespace ActualizarZalterioLite
                 while (!string.IsNullOrEmpty(fichero))
                 {
                     ficherosFTP.Add(fichero);
-                    string ficheroLocal = Folderldroid + codFolder + fichero;
+                    string ficheroLocal = FolderDroid + codFolder + fichero;
                     // A name that resolves outside the target folder is skipped, so it is neither
                     // downloaded nor deleted from the server.
-                    if (!RutaDentroDeCarpeta(Folderldroid, ficheroLocal))
+                    if (!RutaDentroDeCarpeta(FolderDroid, ficheroLocal))
                     {
                         fichero = sr.ReadLine();
                         continue;
@@ -323,7 +323,7 @@ namespace ActualizarZalterioLite
             }
         }
 
-        private void CrearPDFconFIRMA()
+        private void CrearPDFconFirma()
         {
             //algunos caracteres se convierten "%" con espacio
             GBapp.RutaPDF = GBapp.RutaPDF.Replace("%", " ");
@@ -334,24 +334,20 @@ namespace ActualizarZalterioLite
             NSGUTIL.Util CtlUti = new Util();
             string Direc = "";
             string Comun = "";
-            string emprg = "";
+            string Sucursal = "";
             string Login = "";
             short error = 0;
 
-            CtlUti.LocalizaEMpresa(ref error, ref Direc, ref emprg, ref Comun, ref Login);
+            CtlUti.LocalizaEMpresa(ref error, ref Direc, ref Sucursal, ref Comun, ref Login);
             JalviRen.GB.Direc = Direc;
             NetFile.NSFile RxI = new NetFile.NSFile();
             NetFile.NSFile RxF = new NetFile.NSFile();
 
             // These file names use GB.Comun, which LeerCommand sets from the second argument, not
             // the Comun read just above.
-            string filexmlI = JalviRen.GB.Direc + @"\repa2" + JalviRen.GB.Comun + ".nsd";
-            string dirxmlI = JalviRen.GB.Direc;
-            RxI.OpenFile(filexmlI, dirxmlI);
+            RxI.OpenFile(JalviRen.GB.Direc + @"\repa2" + JalviRen.GB.Comun + ".nsd", JalviRen.GB.Direc);
 
-            string filexmlF = JalviRen.GB.Direc + @"\repaf" + JalviRen.GB.Comun + ".nsd";
-            string dirxmlF = JalviRen.GB.Direc;
-            RxF.OpenFile(filexmlF, dirxmlF);
+            RxF.OpenFile(JalviRen.GB.Direc + @"\repaf" + JalviRen.GB.Comun + ".nsd", JalviRen.GB.Direc);
 
 
             //leemos la firma del documento/cliente
@@ -416,7 +412,7 @@ namespace ActualizarZalterioLite
                 {
                     // Invoke blocks this worker until the UI thread finishes, because the WPF
                     // bitmap objects are created there. A return inside the lambda leaves only the
-                    // lambda, so failure is passed back through tengoERROR.
+                    // lambda, so failure is passed back through tengoError.
                     this.Dispatcher.Invoke(() =>
                     {
 
@@ -432,7 +428,7 @@ namespace ActualizarZalterioLite
                         }
                         catch
                         {
-                            tengoERROR = true;
+                            tengoError = true;
                             return;
                         }
 
@@ -463,7 +459,7 @@ namespace ActualizarZalterioLite
                 return;
             }
 
-            if (tengoERROR)
+            if (tengoError)
             {
                 return;
             }
@@ -543,9 +539,7 @@ namespace ActualizarZalterioLite
         {
             RegEdit regedit = new RegEdit();
 
-            string RegisterKey = regedit.Read_Registry("Register", null, null, null);
-
-            return RegisterKey;
+            return regedit.Read_Registry("Register", null, null, null);
         }
 
         #endregion

@@ -25,16 +25,16 @@ namespace ActualizarZalterioLite
         {
             var util = new NSGUTIL.Util();
             string path = "";
-            string npath = "";
-            string empr = "";
+            string comun = "";
+            string login = "";
             string sucursal = "";
             string bitmapdata = "";
             short empresa = 0;
             // Obtener path de la empresa actual
-            util.LocalizaEMpresa(ref empresa, ref path, ref sucursal, ref npath, ref empr);
+            util.LocalizaEMpresa(ref empresa, ref path, ref sucursal, ref comun, ref login);
             var objdoc = new NetFile.NSFile();
             var objdocD = new NetFile.NSFile();
-            objdocD.OpenFile(path + "\\repa2" + npath + ".nsd", path);
+            objdocD.OpenFile(path + "\\repa2" + comun + ".nsd", path);
             // The filter key is the fixed prefix followed by the document type and number, joined
             // with no separator.
             objdocD.Filter("\\2\\" + GBapp.TipoDoc + GBapp.NumeroDoc);
@@ -50,7 +50,7 @@ namespace ActualizarZalterioLite
             }
             else
             {
-                objdoc.OpenFile(path + "\\repaf" + npath + ".nsd", path);
+                objdoc.OpenFile(path + "\\repaf" + comun + ".nsd", path);
                 objdoc.Filter("\\2\\" + GBapp.TipoDoc + GBapp.NumeroDoc);
                 objdoc.MoveFirst();
                 if (objdoc.RecordCount > 0)
@@ -75,10 +75,10 @@ namespace ActualizarZalterioLite
             {
                 if (bitmapdata.Trim().Length > 0)
                 {
-                    byte[] Array = Convert.FromBase64String(bitmapdata);
+                    byte[] bytes = Convert.FromBase64String(bitmapdata);
                     System.Windows.Media.Imaging.BitmapImage image = new System.Windows.Media.Imaging.BitmapImage();
                     image.BeginInit();
-                    image.StreamSource = new System.IO.MemoryStream(Array);
+                    image.StreamSource = new System.IO.MemoryStream(bytes);
                     image.EndInit();
                     ImgFirma.Source = image;
                 }
