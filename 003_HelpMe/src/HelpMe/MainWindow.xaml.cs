@@ -72,7 +72,7 @@ namespace HelpMe
 
 		}
 
-		private async Task<bool> TestSiesmismaORden()
+		private async Task<bool> TestSiEsMismaOrden()
 		{
 			if(this.RepeatList.Count>0) {
 				// Ordinal, case-sensitive match on the reason alone, so changing other fields does
@@ -91,7 +91,7 @@ namespace HelpMe
 			
 			// The resend check runs before validation, and only once a send has succeeded.
 			if(this.ordenMandada) {
-				bool esigual = await TestSiesmismaORden();
+				bool esigual = await TestSiEsMismaOrden();
 				if(esigual) {
 					return false;
 				}
@@ -171,10 +171,10 @@ namespace HelpMe
 		private void GrabaRegistros()
 		{
 			var reg = new JalviRen.RegEdit();
-			reg.Save_REgistry("Company",clEmpresa.Text,null,null,"AsistenciaOnLine");
-			reg.Save_REgistry("Contact Company",clContacto.Text,null,null,"AsistenciaOnLine");
-			reg.Save_REgistry("Email Company",clEmail.Text,null,null,"AsistenciaOnLine");
-			reg.Save_REgistry("Phone Company",clTelefono.Text,null,null,"AsistenciaOnLine");
+			reg.Save_Registry("Company",clEmpresa.Text,null,null,"AsistenciaOnLine");
+			reg.Save_Registry("Contact Company",clContacto.Text,null,null,"AsistenciaOnLine");
+			reg.Save_Registry("Email Company",clEmail.Text,null,null,"AsistenciaOnLine");
+			reg.Save_Registry("Phone Company",clTelefono.Text,null,null,"AsistenciaOnLine");
 		}
 
 		private void CargaRegistros()

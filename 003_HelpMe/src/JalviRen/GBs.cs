@@ -197,9 +197,8 @@ namespace JalviRen
 		/// Exceptions are not caught here. CreateSubKey opens an existing key or creates it, and
 		/// the value is stored as a string.
 		/// </summary>
-		public void Save_REgistry(string key, string Value, string Section = null, string Default = null, string Program = null)
+		public void Save_Registry(string key, string Value, string Section = null, string Default = null, string Program = null)
 		{
-			string Var_Reg = "";
 			var Seccion = "Settings";
 			var Programa = "Contanet_Gestion";
 			if (Section != null) {
