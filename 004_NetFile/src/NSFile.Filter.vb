@@ -86,7 +86,6 @@ Partial Public Class NSFile
     Public Sub Delete(ByRef BookMark As Long)
         '
         Dim n As Long
-        Dim i As Long
         Dim rc As Integer
         Dim Marca As String
         'Alarmas para borrar todos
@@ -488,16 +487,13 @@ ContinueTesting:
 
     Public Function Kripto(ByVal Texto As String) As String
         Dim tempvar As Integer
-        Dim Tempvar2 As Integer
         Dim ascii As Integer
         Dim NumRnd As Integer
         Dim numvar As Integer
-        Dim Letra As String
         Dim Duplicator As Boolean = False
         '__________________________________
         Dim TableRnd(,) As Integer
         Dim TmpRnd() As Byte
-        Dim TmpLetra As String
         Dim KeyLetra As String
         Dim ordered1, ordered2 As String
         Texto = Trim(Texto)
@@ -606,7 +602,6 @@ Verif:
 
     Private Function UnKripto(ByVal Texto As String) As String
         Dim tempvar As Integer
-        Dim ascii As Integer
         Dim NumLen As Integer
         Dim Letra As Integer
         Dim Strpart1, Strpart2 As String
@@ -712,8 +707,6 @@ Verif:
         Dim ManyNregs As New System.Collections.ArrayList
         'Acumulador
         Dim counter As Long
-        Dim t1 As Long
-        Dim tempvar As Long
         Dim ZST2() As Long
         Dim tmpvariant As Object
 

@@ -175,7 +175,7 @@ ECLA:
         ' Operador is then used as the field index into D and the Get calls, Signe picks the
         ' comparison and EQS holds the value.
         FilterGetCondition(Parametros, Operador, Signe, EQS)
-        Dim MFi, MinI As Integer
+        Dim MFi As Integer
         Dim MinS As Short
         Dim MinL As Integer
         Dim MinE As Single

@@ -14,7 +14,6 @@ Partial Public Class NSFile
         Dim keys As String = ""
         Dim i As Integer
 
-        Dim fecha As DateTime
         For i = 0 To UBound(KeyValues)
             If IsDate(KeyValues(i)) Then
                 If Len(KeyValues(i)) = 10 Then
