@@ -17,10 +17,7 @@ namespace Actualizar
     /// </summary>
     public partial class MainWindow : Window
     {
-        string _direc = "";
-        string _comun = "";
         string _direx = "";
-        string _namem = "";
         string uriSetup = "https://downloads.example/assets/downloads/setup";
         string uriMejora = "https://downloads.example/assets/downloads/mejora.txt";
 
