@@ -312,7 +312,7 @@ L1:
         Dim cnt As Integer
         Dim t1 As Integer
         Dim t2 As Integer
-        Dim magicstring As String = ""
+        Dim KeyString As String = ""
         'Leer registro en memoria
         On Error GoTo L1
         If NNreg < 1 Then
@@ -328,13 +328,13 @@ L1:
             End If
         Next
         For cnt = 1 To NuCla
-            magicstring = magicstring & "\"
+            KeyString = KeyString & "\"
             For t2 = 1 To CMCLAVEN(cnt)
-                magicstring = magicstring & Mid(CStr(c(C1(cnt, t2))), C2(cnt, t2), C3(cnt, t2))
+                KeyString = KeyString & Mid(CStr(c(C1(cnt, t2))), C2(cnt, t2), C3(cnt, t2))
             Next
 
         Next
-        GetJustKeys = magicstring
+        GetJustKeys = KeyString
 L0:
         Exit Function
 L1:
@@ -348,8 +348,8 @@ L1:
 
 
     Public Function Filter(ByVal Parameters As String, Optional ByVal StartPos As Integer = 0, Optional ByVal MaxRecords As Integer = 2000000000) As Boolean
-        Dim doblevar As System.Collections.ArrayList = New System.Collections.ArrayList
-        Dim DobleVar2 As System.Collections.ArrayList = New System.Collections.ArrayList
+        Dim Registros As System.Collections.ArrayList = New System.Collections.ArrayList
+        Dim Filtrados As System.Collections.ArrayList = New System.Collections.ArrayList
         Dim ReturnCode As Integer
         Erro = 0
         M_EditMode = [Global].MEditMode.adEditNone
@@ -367,7 +367,7 @@ L1:
             'Filtra
             'Parametro con condiciones de ordenamiento
         Else
-            Dim HayeecheckNO As Boolean = False
+            Dim EsFiltroClave As Boolean = False
             Parameters = UCase(Parameters)
             'En Parameters está la condición de filtrado
             'El procedimiento devuelve en Nregs la cantidad de registros
@@ -380,12 +380,12 @@ L1:
                 ReDim Me.Nregs(0)
                 m_FilterOn = False 'Para poder borrar los punteros
                 ReDim Me.M_Fields(Me.TP)
-                HayeecheckNO = True
-                DobleVar2 = FilterOrProcess(Parameters, doblevar, "")
+                EsFiltroClave = True
+                Filtrados = FilterOrProcess(Parameters, Registros, "")
                 'necesario para las llamadas a FilterProcess en siguientes ciclos
                 m_FilterOn = True
             End If
-            If Not HayeecheckNO Then
+            If Not EsFiltroClave Then
                 If Left(Parameters, 3) = "ABS" Then
                     'AbsolutePosition
                     Absolute = True
@@ -394,28 +394,28 @@ L1:
                     Parameters = Mid(Parameters, 5)
                 End If
                 If HasParens(Parameters) = True Then
-                    DobleVar2 = DoParens(Parameters)
+                    Filtrados = DoParens(Parameters)
                     m_FilterOn = True
                 Else
-                    DobleVar2 = FilterProcess(Parameters, doblevar, ReturnCode)
+                    Filtrados = FilterProcess(Parameters, Registros, ReturnCode)
                     m_FilterOn = True
                 End If
             End If
             ' The first StartPos matches are skipped and at most MaxRecords of the rest are kept.
-            StartPos = Math.Min(StartPos, DobleVar2.Count)
-            DobleVar2 = DobleVar2.GetRange(StartPos, Math.Min(MaxRecords, DobleVar2.Count - StartPos))
+            StartPos = Math.Min(StartPos, Filtrados.Count)
+            Filtrados = Filtrados.GetRange(StartPos, Math.Min(MaxRecords, Filtrados.Count - StartPos))
             Dim intvar As Long
             Dim t1 As Object
             intvar = 0
             'Estableciendo el vector que almacenara las posiciones
-            ReDim Me.Nregs(DobleVar2.Count)
-            For Each t1 In DobleVar2
+            ReDim Me.Nregs(Filtrados.Count)
+            For Each t1 In Filtrados
                 intvar = intvar + 1
                 Me.Nregs(CInt(intvar)) = t1
             Next
             'Testing for data in the vector of positions
 
-            If DobleVar2.Count > 0 Then
+            If Filtrados.Count > 0 Then
                 Me.NREG = Me.Nregs(1)
                 'Inicializo el puntero de filtrados
                 Me.FilterCount = 1
@@ -466,17 +466,17 @@ L1:
     End Function
 
     Public Function HasParens(ByVal TempVar As String) As Boolean
-        Dim temvar2 As String
-        Dim temvar3 As String
+        Dim Anterior As String
+        Dim Enlace As String
         If InStr(TempVar, "(") = 0 Then Exit Function
         If InStr(TempVar, ")") = 0 Then Exit Function
         If Left(Trim(TempVar), 1) = "(" Then Return True
-        temvar2 = Trim(Left(TempVar, InStr(3, TempVar, "(") - 1))
-        temvar3 = Right(temvar2, 3)
-        If Right(Trim(temvar3), 3) = "AND" Then
+        Anterior = Trim(Left(TempVar, InStr(3, TempVar, "(") - 1))
+        Enlace = Right(Anterior, 3)
+        If Right(Trim(Enlace), 3) = "AND" Then
             GoTo ContinueTesting
         End If
-        If Right(Trim(temvar3), 2) = "OR" Then
+        If Right(Trim(Enlace), 2) = "OR" Then
             GoTo ContinueTesting
         End If
         'There is parens, but it is not at the beginning of the line
