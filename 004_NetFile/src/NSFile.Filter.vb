@@ -53,10 +53,10 @@ Partial Public Class NSFile
 
     'Variables used while either inserting or editing
     'a register
-    Private index_size(10) As Integer
+    Private index_size(ClNum) As Integer
 
     'Offset from the beginning of the block, of every index
-    Private index_offset(10) As Integer
+    Private index_offset(ClNum) As Integer
 
     Private Structure main_header
         <VBFixedString(1), System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValTStr, SizeConst:=1)> _
